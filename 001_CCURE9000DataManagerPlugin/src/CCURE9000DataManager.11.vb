@@ -1,8 +1,8 @@
-Imports Telaeris.Utilities
+Imports Ralvaria.Utilities
 Imports SQLImportDataManagerPlugin
-Imports Telaeris.DatabaseSync
+Imports Ralvaria.DatabaseSync
 Imports DataManagerBase
-Imports Telaeris.Models
+Imports Ralvaria.Models
 Imports SoftwareHouse.CrossFire.Common.DataServiceLayer
 Imports SoftwareHouse.CrossFire.Common.Core
 Imports SoftwareHouse.CrossFire.Common.Objects

@@ -474,7 +474,7 @@ Partial Public Class CCURE9000DataManager
             bSuccess = UpdateGenericCCURETable(sender, GetType(ClearanceDoors), _
                                                         "groups_readers", _
                                                         Nothing, Nothing, _
-                                                        AddressOf MapClearanceDoorData, _
+                                                        AddressOf MapGroupsReadersData, _
                                                         Nothing, _
                                                         Nothing, _
                     If(String.IsNullOrWhiteSpace(Criteria), "", Criteria), Nothing, Nothing, Nothing, lsGroupsReaders)

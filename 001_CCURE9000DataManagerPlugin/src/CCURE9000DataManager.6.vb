@@ -1,21 +1,21 @@
 Imports DataManagerBase
 Imports DataManagerBase.cBaseDataManager
 Imports System.Data.Common
-Imports ReaderData = Telaeris.Models.ReaderData
-Imports ControllerData = Telaeris.Models.ControllerData
-Imports UserData = Telaeris.Models.UserData
-Imports CardholderCategoryData = Telaeris.Models.CardholderCategoryData
-Imports EnrollmentReaderData = Telaeris.Models.EnrollmentReaderData
-Imports CardData = Telaeris.Models.CardData
+Imports ReaderData = Ralvaria.Models.ReaderData
+Imports ControllerData = Ralvaria.Models.ControllerData
+Imports UserData = Ralvaria.Models.UserData
+Imports CardholderCategoryData = Ralvaria.Models.CardholderCategoryData
+Imports EnrollmentReaderData = Ralvaria.Models.EnrollmentReaderData
+Imports CardData = Ralvaria.Models.CardData
 Imports SoftwareHouse.CrossFire.Common
 Imports SoftwareHouse.CrossFire.Common.ClientInterfaceLayer
 Imports SoftwareHouse.CrossFire.Common.DataServiceLayer
 Imports SoftwareHouse.CrossFire.Common.Objects
 Imports SoftwareHouse.NextGen.Common.SecurityObjects
 Imports LogMessageFormats = SoftwareHouse.NextGen.Common.LogMessageFormats
-Imports SIPModels = Telaeris.Models.SIPModels
-Imports Telaeris.Utilities
-Imports Telaeris.Utilities.Logging
+Imports SIPModels = Ralvaria.Models.SIPModels
+Imports Ralvaria.Utilities
+Imports Ralvaria.Utilities.Logging
 
 Partial Public Class CCURE9000DataManager
     Inherits SQLImportDataManagerPlugin.SQLImportDataManager
@@ -30,14 +30,14 @@ Partial Public Class CCURE9000DataManager
     ''' Reads clearance membership pairs group by group, then reports removed and current rows for
     ''' groups_users.
     ''' </summary>
-    Private Function UpdateGroupsUsersPagination(ByVal sender As Object, lsGroups As List(Of Telaeris.Models.BaseData)) As Boolean
+    Private Function UpdateGroupsUsersPagination(ByVal sender As Object, lsGroups As List(Of Ralvaria.Models.BaseData)) As Boolean
 
         Dim m_bRetVal As Boolean = True
-        Dim deletedUsers As New List(Of Telaeris.Models.BaseData)
+        Dim deletedUsers As New List(Of Ralvaria.Models.BaseData)
 
-        For Each grp As Telaeris.Models.BaseData In lsGroups
+        For Each grp As Ralvaria.Models.BaseData In lsGroups
             Dim sWhere As String = "(ClearanceID = " & grp.external_id & " )"
-            Dim lsDeletedRecords As New List(Of Telaeris.Models.BaseData)
+            Dim lsDeletedRecords As New List(Of Ralvaria.Models.BaseData)
 
             RaiseLoggedEvent(sender, "Updating groups users Groups ID: " & grp.external_id, LOG_TYPE.DISK_AND_EVENT_LOG_VERBOSE)
             m_bRetVal = UpdateGenericCCURETable(sender, GetType(PersonnelClearancePair),
@@ -61,7 +61,7 @@ Partial Public Class CCURE9000DataManager
         ' Combined, they are what GetDeletedRecords compares against and what is raised as
         ' updated.
         If m_bRetVal Then
-            Dim lsDeletedRecords As List(Of Telaeris.Models.BaseData) = GetDeletedRecords(sender, "groups_users", deletedUsers, True, Nothing)
+            Dim lsDeletedRecords As List(Of Ralvaria.Models.BaseData) = GetDeletedRecords(sender, "groups_users", deletedUsers, True, Nothing)
             If lsDeletedRecords.Count > 0 Then RaiseGroupsUsersRemoved(sender, lsDeletedRecords)
 
             If deletedUsers.Count > 0 Then
@@ -73,8 +73,8 @@ Partial Public Class CCURE9000DataManager
 
     End Function
 
-    Private Function GetExtraUDFs(ByVal sender As Object, ByRef sErr As String) As List(Of Telaeris.Models.BaseData)
-        Dim lsUDFs As New List(Of Telaeris.Models.BaseData)
+    Private Function GetExtraUDFs(ByVal sender As Object, ByRef sErr As String) As List(Of Ralvaria.Models.BaseData)
+        Dim lsUDFs As New List(Of Ralvaria.Models.BaseData)
 
         ' Cancellation propagates. Any other error is logged and the UDFs gathered so far are
         ' returned.
@@ -97,7 +97,7 @@ Partial Public Class CCURE9000DataManager
                     ' Only fields flagged IsUdf become UDF records. When MapUDFData returns
                     ' Nothing, that field is skipped.
                     If cCoreDSO.ContainsKey("IsUdf") AndAlso CBool(cCoreDSO.Item("IsUdf")) Then
-                        Dim uDf As Telaeris.Models.BaseData = MapUDFData(sender, cCoreDSO)
+                        Dim uDf As Ralvaria.Models.BaseData = MapUDFData(sender, cCoreDSO)
                         If uDf IsNot Nothing Then lsUDFs.Add(uDf)
                     End If
                 Next
@@ -143,7 +143,7 @@ Partial Public Class CCURE9000DataManager
     Private Sub UpdateUserOccupancy(ByVal sender As Object)
         Try
             If Me.m_bPullOccupancy = True Then
-                Dim lsOccupancyList As New List(Of Telaeris.Models.BaseData)
+                Dim lsOccupancyList As New List(Of Ralvaria.Models.BaseData)
 
                 ' VB array bounds are inclusive, so this holds three column names.
                 Dim Criteria(2) As String
@@ -178,7 +178,7 @@ Partial Public Class CCURE9000DataManager
                         Dim dsoColl As DataServiceLayer.IDataServiceCollection = CType(sResult, DataServiceLayer.IDataServiceCollection)
 
                         For Each row As DataRow In dsoColl.DataTable.Rows
-                            Dim newObj As Telaeris.Models.UserLastZoneData = MapUserLastZoneData(row, pDBConn, Nothing, Nothing)
+                            Dim newObj As Ralvaria.Models.UserLastZoneData = MapUserLastZoneData(row, pDBConn, Nothing, Nothing)
                             If newObj IsNot Nothing Then
                                 lsOccupancyList.Add(newObj)
                             End If
@@ -223,14 +223,14 @@ Partial Public Class CCURE9000DataManager
     ''' add or remove. Local users not seen are then removed. Returns False on any query or mapping
     ''' failure.
     ''' </summary>
-    Private Function UpdateUsersAndPictures(ByVal sender As Object, ByRef lstAllUsers As List(Of Telaeris.Models.BaseData), ByRef lstUDFBadges As List(Of Telaeris.Models.BaseData), ByRef lstUDFBadgesRemoved As List(Of Telaeris.Models.BaseData)) As Boolean
+    Private Function UpdateUsersAndPictures(ByVal sender As Object, ByRef lstAllUsers As List(Of Ralvaria.Models.BaseData), ByRef lstUDFBadges As List(Of Ralvaria.Models.BaseData), ByRef lstUDFBadgesRemoved As List(Of Ralvaria.Models.BaseData)) As Boolean
         Dim sRes As Boolean = True
 
 
         ' A fresh list is made whenever the badge field is not Nothing, even when it is blank. The
         ' badge check below only runs when it is not blank.
         If Me.m_sAdditionalUDFForBadge IsNot Nothing Then
-            lstUDFBadges = New List(Of Telaeris.Models.BaseData)
+            lstUDFBadges = New List(Of Ralvaria.Models.BaseData)
         End If
 
         Dim visitors As New List(Of Integer)
@@ -259,10 +259,10 @@ Partial Public Class CCURE9000DataManager
             Next
         End If
 
-        Dim lsUpdatedUsers As New List(Of Telaeris.Models.BaseData)
-        Dim lsUpdatedUsersFull As New List(Of Telaeris.Models.BaseData)
-        Dim lsPictures As New List(Of Telaeris.Models.BaseData)
-        Dim lsDeletedUsers As New List(Of Telaeris.Models.BaseData)
+        Dim lsUpdatedUsers As New List(Of Ralvaria.Models.BaseData)
+        Dim lsUpdatedUsersFull As New List(Of Ralvaria.Models.BaseData)
+        Dim lsPictures As New List(Of Ralvaria.Models.BaseData)
+        Dim lsDeletedUsers As New List(Of Ralvaria.Models.BaseData)
 
         Dim bContinueSync As Boolean = True
 
@@ -355,10 +355,10 @@ Partial Public Class CCURE9000DataManager
                         For Each r As DataRow In pageOfPersonnel.DataTable.Rows
 
 
-                            Dim pass As Telaeris.Models.PictureData = Nothing
+                            Dim pass As Ralvaria.Models.PictureData = Nothing
                             Dim usr As UserData = MapUserData(sender, r, lstUDFBadges, lstUDFBadgesRemoved, pass, visitors)
                             If usr IsNot Nothing Then
-                                Dim baseUsr As New Telaeris.Models.BaseData()
+                                Dim baseUsr As New Ralvaria.Models.BaseData()
                                 baseUsr.external_id = usr.external_id
                                 lsUpdatedUsers.Add(baseUsr)
                                 lsUpdatedUsersFull.Add(usr)
@@ -419,7 +419,7 @@ Partial Public Class CCURE9000DataManager
                                                 'we should check if it matches a user id's badge ID here as well. If this scenario happens we should not remove this badge type.
                                                 Dim UdfBadgeExist As Boolean = False
 
-                                                For Each badge As Telaeris.Models.BadgeData In lstUDFBadges
+                                                For Each badge As Ralvaria.Models.BadgeData In lstUDFBadges
                                                     If badge.external_id = sUserBadgeUDFID Then
                                                         UdfBadgeExist = True
                                                         Exit For
@@ -427,7 +427,7 @@ Partial Public Class CCURE9000DataManager
                                                 Next
 
                                                 If Not UdfBadgeExist Then
-                                                    Dim badgeUDF As New Telaeris.Models.BadgeData
+                                                    Dim badgeUDF As New Ralvaria.Models.BadgeData
                                                     badgeUDF.id = userBadgeUDFBaseID
                                                     badgeUDF.external_id = sUserBadgeUDFID
 
@@ -490,7 +490,7 @@ Partial Public Class CCURE9000DataManager
                     RaiseLoggedEvent(sender, "UDF Badge Mapping for User IDs", LOG_TYPE.TRACE)
                     Dim pDBConn As DbConnection = g_dbConn.CreateDbConnection("")
                     pDBConn.Open()
-                    For Each badges As Telaeris.Models.BadgeData In lstUDFBadges
+                    For Each badges As Ralvaria.Models.BadgeData In lstUDFBadges
                         ' Each UDF badge gets the local user whose external_id matches its
                         ' external_data, or -1 if there is none. A failure here is only logged and
                         ' does not fail the sync.
@@ -527,13 +527,13 @@ Partial Public Class CCURE9000DataManager
     ''' Returns the first badge whose external_id matches and leaves UDFBadge untouched otherwise. A
     ''' match that is not a BadgeData throws InvalidCastException.
     ''' </summary>
-    Private Function UDFListContainsRecord(lstUDFBadges As List(Of Telaeris.Models.BaseData), sUserBadgeUDFID As String, ByRef UDFBadge As Telaeris.Models.BadgeData) As Boolean
+    Private Function UDFListContainsRecord(lstUDFBadges As List(Of Ralvaria.Models.BaseData), sUserBadgeUDFID As String, ByRef UDFBadge As Ralvaria.Models.BadgeData) As Boolean
         Dim bRes As Boolean = False
 
-        For Each badge As Telaeris.Models.BaseData In lstUDFBadges
+        For Each badge As Ralvaria.Models.BaseData In lstUDFBadges
             If badge.external_id = sUserBadgeUDFID Then
                 bRes = True
-                UDFBadge = CType(badge, Telaeris.Models.BadgeData)
+                UDFBadge = CType(badge, Ralvaria.Models.BadgeData)
                 Exit For
             End If
         Next

@@ -340,7 +340,7 @@ Partial Public Class CCURE9000DataManager
 
             For Each msg In mpeArgs.messages
                 If TypeOf (msg) Is IList Then
-                    For Each val In DirectCast(msg, IList)
+                    For Each val As Object In DirectCast(msg, IList)
                         badge_activity.full_text &= val.ToString & " - "
                     Next
                 End If

@@ -1,7 +1,7 @@
 Imports DataManagerBase
-Imports Telaeris.Models
-Imports Telaeris.Utilities
-Imports Telaeris.Utilities.Logging
+Imports Ralvaria.Models
+Imports Ralvaria.Utilities
+Imports Ralvaria.Utilities.Logging
 Imports SoftwareHouse.CrossFire.Common.DataServiceLayer
 Imports SoftwareHouse.CrossFire.Common.Objects
 Imports SoftwareHouse.CrossFire.Common.ClientInterfaceLayer
@@ -9,7 +9,7 @@ Imports SoftwareHouse.CrossFire.Common.Core
 Imports SoftwareHouse.NextGen.Common.SecurityObjects
 Imports System.Data.Common
 Imports SQLImportDataManagerPlugin
-Imports Telaeris.DatabaseSync
+Imports Ralvaria.DatabaseSync
 
 
 Partial Public Class CCURE9000DataManager
@@ -73,7 +73,7 @@ Partial Public Class CCURE9000DataManager
     End Function
 
     Public Overrides Sub SetSettings(ByVal ht As System.Collections.Hashtable, _
-      ByVal dbConn As Telaeris.Utilities.cDb)
+      ByVal dbConn As Ralvaria.Utilities.cDb)
         ' The base settings are applied first. The first group of keys below keeps the field's
         ' current value when a key is absent. Later keys reset to their defaults when absent.
         MyBase.SetSettings(ht, dbConn)
