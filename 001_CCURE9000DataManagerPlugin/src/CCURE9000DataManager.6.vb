@@ -178,7 +178,7 @@ Partial Public Class CCURE9000DataManager
                         Dim dsoColl As DataServiceLayer.IDataServiceCollection = CType(sResult, DataServiceLayer.IDataServiceCollection)
 
                         For Each row As DataRow In dsoColl.DataTable.Rows
-                            Dim newObj As Ralvaria.Models.UserLastZoneData = MapUserLastZoneData(row, pDBConn, Nothing, Nothing)
+                            Dim newObj As Ralvaria.Models.UserLastZoneData = MapUserLastZoneData(sender, row, pDBConn, Nothing)
                             If newObj IsNot Nothing Then
                                 lsOccupancyList.Add(newObj)
                             End If

@@ -137,14 +137,14 @@ Partial Public Class CCURE9000DataManager
             End If
         End If
 
-        'handle m_sPelvevelFieldToMap
-        If Not String.IsNullOrWhiteSpace(m_sPelvevelFieldToMap) Then
-            Dim fieldData As Object = NullToString(p(m_sPelvevelFieldToMap), "")
+        'handle m_sInnometriksFieldToMap
+        If Not String.IsNullOrWhiteSpace(m_sInnometriksFieldToMap) Then
+            Dim fieldData As Object = NullToString(p(m_sInnometriksFieldToMap), "")
             If fieldData IsNot Nothing AndAlso Not String.IsNullOrEmpty(fieldData.ToString) Then
                 SyncLock m_oUDFLock
                     ' m_htUDFs is read under m_oUDFLock. The value overwrites any loop entry
                     ' with the same field id.
-                    htCustomFields(m_htUDFs(GetExternalIDPrefix() & "PelvevelFieldToMap")) = fieldData.ToString
+                    htCustomFields(m_htUDFs(GetExternalIDPrefix() & "InnometriksFieldToMap")) = fieldData.ToString
                 End SyncLock
             End If
         End If

@@ -41,6 +41,15 @@ Partial Public Class CCURE9000DataManager
         Return z
     End Function
 
+    Private Function MapReaderData(sender As Object, c As Object) As BaseData
+        Dim r As New ReaderData
+        r.external_id = GetExternalIDPrefix() & c("ObjectID")
+        r.name = NullToString(c("Name"), "")
+        Dim g As Guid
+        If Guid.TryParse(c("GUID").ToString, g) Then r.external_data = g.ToString
+        Return r
+    End Function
+
     Private Function MapGroupsUsersData(sender As Object, gur As Object, conn As DbConnection _
         , trans As DbTransaction) As BaseData
         Dim grp As New GroupUserData

@@ -56,6 +56,7 @@ Partial Public Class CCURE9000DataManager
     Private m_bVerboseJournalLog As Boolean = False
 
     Sub New()
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf OnAssemblyResolve
         ' Type descriptor registration runs once per instance. A failure is ignored so the plugin
         ' can still be constructed, and only cancellation escapes.
         Try
