@@ -31,6 +31,8 @@ Module Program
         AddHandler dm.RecordsStored, AddressOf PrintRecords
         AddHandler dm.TableStateChanged, AddressOf SaveSetting
         dm.SetSettings(m_htSettings, New cDb(Environment.GetEnvironmentVariable("XPE_DB")))
+        ' The host checks the server connection before any job, as its status poll does.
+        dm.GetStatus(dm, "")
         dm.StartWatchingTables()
         Dim result As ErrorResult = RunCommand(dm, args(1), args.Skip(2).ToArray())
         dm.ProcessMessageQueue(dm)

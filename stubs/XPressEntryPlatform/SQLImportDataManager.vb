@@ -49,6 +49,7 @@ Namespace SQLImportDataManagerPlugin
             m_bActivitiesFromDM = NullToBool(ht("pull_data_manager_activities"), False)
             m_bEnableMSMQ = NullToBool(ht("enable_msmq"), False)
             m_sExternalIDPrefix = NullToString(ht("external_id_prefix"), "")
+            LoadUDFs(Nothing, Nothing, "")
         End Sub
 
         Public Overridable Function ShowSettingsForm() As System.Windows.Forms.DialogResult
@@ -380,7 +381,11 @@ Namespace SQLImportDataManagerPlugin
                 Dim lstExtra As List(Of BaseData) = fnExtra(sender, sErr)
                 If lstExtra IsNot Nothing Then lst.AddRange(lstExtra)
             End If
-            If Not StoreRecords(sender, "udfs", lst, False, sErr, conn) Then Return False
+            Return StoreRecords(sender, "udfs", lst, False, sErr, conn) AndAlso LoadUDFs(conn, trans, sErr)
+        End Function
+
+        ' Fills m_htUDFs with the stored UDFs' external_id → id.
+        Private Function LoadUDFs(conn As DbConnection, trans As DbTransaction, ByRef sErr As String) As Boolean
             Dim dt As DataTable = g_dbConn.GetDataTableBySQL("SELECT id, external_id FROM udfs WHERE deleted_at IS NULL AND external_id IS NOT NULL", conn, trans, sErr)
             If dt Is Nothing Then Return False
             SyncLock m_oUDFLock

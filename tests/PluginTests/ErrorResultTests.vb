@@ -1,4 +1,5 @@
 Imports Xunit
+Imports XPressEntry
 
 Public Class ErrorResultTests
     <Fact>

@@ -1,0 +1,109 @@
+Imports System.IO
+Imports CCURE9000DataManagerPlugin
+Imports MySqlConnector
+Imports Ralvaria.Models
+Imports Ralvaria.Utilities
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Hosts the plug-in as the program does: a fresh test database with the schema, a copy of the
+''' sample server store (CROSSFIRE_DATA), the sample settings handed to SetSettings, and the log
+''' lines and stored records that come back.
+''' </summary>
+Public Class PluginHost
+    Implements IDisposable
+
+    Public Shared ReadOnly ConnectionString As String = If(Environment.GetEnvironmentVariable("XPE_TEST_DB"), "Server=127.0.0.1;User ID=xpe;Password=xpe;Database=xpe_test")
+    Public Shared ReadOnly RepoDir As String = FindRepoDir(AppDomain.CurrentDomain.BaseDirectory)
+    Public ReadOnly StoreFile As String = Path.Combine(Path.GetTempPath(), "crossfire-test-" & Process.GetCurrentProcess().Id & ".xml")
+    Public ReadOnly db As New cDb(ConnectionString)
+    Public ReadOnly Settings As New Hashtable
+    Public ReadOnly Log As New List(Of String)
+    Public ReadOnly Stored As New Dictionary(Of String, List(Of BaseData))
+    Public dm As CCURE9000DataManager
+    Private m_bWatching As Boolean
+
+    Public Sub New()
+        Dim b As New MySqlConnectionStringBuilder(ConnectionString)
+        Dim sDatabase As String = b.Database
+        b.Database = ""
+        Using c As New MySqlConnection(b.ConnectionString)
+            c.Open()
+            Using cmd As New MySqlCommand($"DROP DATABASE IF EXISTS `{sDatabase}`; CREATE DATABASE `{sDatabase}`; USE `{sDatabase}`;" &
+                                          File.ReadAllText(Path.Combine(RepoDir, "002_XPressEntry", "src", "schema.sql")), c)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        File.Copy(Path.Combine(RepoDir, "example", "crossfire.xml"), StoreFile, True)
+        Environment.SetEnvironmentVariable("CROSSFIRE_DATA", StoreFile)
+        For Each sLine As String In File.ReadAllLines(Path.Combine(RepoDir, "example", "settings.txt"))
+            Dim i As Integer = sLine.IndexOf("="c)
+            If i > 0 AndAlso Not sLine.StartsWith("#") Then Settings(sLine.Substring(0, i)) = sLine.Substring(i + 1)
+        Next
+    End Sub
+
+    ''' <summary>Creates the plug-in and hands it the settings, with these key/value pairs changed.</summary>
+    Public Function Start(ParamArray keyValues As Object()) As CCURE9000DataManager
+        For i As Integer = 0 To keyValues.Length - 1 Step 2
+            Settings(keyValues(i)) = keyValues(i + 1)
+        Next
+        StopWatching()
+        dm = New CCURE9000DataManager()
+        AddHandler dm.LoggedEvent, Sub(sender As Object, sMessage As String, eLogType As Logging.LOG_TYPE) Log.Add(sMessage)
+        AddHandler dm.RecordsStored, Sub(sender As Object, sTable As String, lst As List(Of BaseData), bRemoved As Boolean)
+                                         If Not Stored.ContainsKey(sTable) Then Stored(sTable) = New List(Of BaseData)
+                                         Stored(sTable).AddRange(lst)
+                                     End Sub
+        dm.SetSettings(Settings, db)
+        Return dm
+    End Function
+
+    ''' <summary>Connects to the server as the host's status check does (jobs that don't connect themselves need it).</summary>
+    Public Sub Connect()
+        Dim sErr As String = ""
+        Assert.True(dm.GetStatus(dm, sErr), sErr)
+    End Sub
+
+    Public Sub Watch()
+        dm.StartWatchingTables()
+        m_bWatching = True
+    End Sub
+
+    Private Sub StopWatching()
+        If m_bWatching Then dm.StopWatchingTables()
+        m_bWatching = False
+    End Sub
+
+    ''' <summary>Changes the server store file; the plug-in's next connect reads it.</summary>
+    Public Sub EditStore(edit As Action(Of DataSet))
+        Dim ds As New DataSet
+        ds.ReadXml(StoreFile)
+        edit(ds)
+        ds.WriteXml(StoreFile, XmlWriteMode.WriteSchema)
+    End Sub
+
+    Public Function Rows(sSQL As String) As DataRowCollection
+        Dim sErr As String = ""
+        Dim r As DataRowCollection = db.GetDataRowsBySQL(sSQL, Nothing, Nothing, sErr)
+        Assert.True(r IsNot Nothing, sErr)
+        Return r
+    End Function
+
+    Public Function Value(sSQL As String) As Object
+        Dim r As DataRowCollection = Rows(sSQL)
+        Return If(r.Count = 0, Nothing, r(0)(0))
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StopWatching()
+    End Sub
+
+    Private Shared Function FindRepoDir(sDir As String) As String
+        Do Until File.Exists(Path.Combine(sDir, "BackEnd.sln"))
+            sDir = Path.GetDirectoryName(sDir.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Return sDir
+    End Function
+End Class
