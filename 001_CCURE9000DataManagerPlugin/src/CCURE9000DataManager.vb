@@ -462,9 +462,9 @@ Partial Public Class CCURE9000DataManager
             If bOK AndAlso Not collActivities Is Nothing Then
                 Dim sCCUREJournalConnectionString As String = ""
 
-                Dim dbCCUREJournal As DbConnection = g_dbConn.CreateDbConnection(sCCUREJournalConnectionString)
+                Using dbCCUREJournal As DbConnection = g_dbConn.CreateDbConnection(sCCUREJournalConnectionString)
                 dbCCUREJournal.Open()
-                Dim dbTrans As DbTransaction = dbCCUREJournal.BeginTransaction()
+                Using dbTrans As DbTransaction = dbCCUREJournal.BeginTransaction()
 
                 For Each r As DataRow In dssActivities.DataTable.Rows
                     ' Rows that give Nothing are skipped. BadgeActivityData goes to the activity
@@ -478,6 +478,8 @@ Partial Public Class CCURE9000DataManager
                         End If
                     End If
                 Next
+                End Using
+                End Using
             End If
             ' Events are raised only after every row is processed and only on success, so an
             ' exception partway through raises neither list.
