@@ -23,7 +23,7 @@ Public Class ActivityTests
             AddHandler dm.TableStateChanged, Sub(s As Object, k As String, v As Object) state(k) = v
             Assert.True(dm.UpdateActivities(dm))
             Assert.Equal({$"{G(13101)}|2|2|1|2|True|{t1}", $"{G(13102)}|1|2|2|1|False|{t2}"},
-                         Lines(host, "SELECT external_id, user_id, door_id, zone_start_id, zone_end_id, entry_granted, timestamp FROM badge_activities ORDER BY timestamp"))
+                         host.Lines("SELECT external_id, user_id, door_id, zone_start_id, zone_end_id, entry_granted, timestamp FROM badge_activities ORDER BY timestamp"))
             Assert.Equal(t2, state("last_activity_sync"))
             Assert.Equal(t2, host.Settings("last_activity_sync"))
 
@@ -31,7 +31,7 @@ Public Class ActivityTests
             host.Settings.Remove("last_activity_sync")
             dm = host.Start("pull_data_manager_activities", "False")
             Assert.True(dm.UpdateActivities(dm))
-            Assert.Equal({$"1|{t2}", $"2|{t1}"}, Lines(host, "SELECT current_zone_id, current_zone_timestamp FROM users WHERE external_id IN ('1001', '1002') ORDER BY id"))
+            Assert.Equal({$"1|{t2}", $"2|{t1}"}, host.Lines("SELECT current_zone_id, current_zone_timestamp FROM users WHERE external_id IN ('1001', '1002') ORDER BY id"))
             Assert.Equal(2, CInt(host.Value("SELECT COUNT(*) FROM badge_activities")))
         End Using
     End Sub
@@ -43,14 +43,14 @@ Public Class ActivityTests
             Assert.True(dm.UpdateTables(dm))
             Dim sErr As String = ""
             Assert.Equal(ACTIVITY_RESULT.HIT_PROCESSED_SUCCESSFUL, dm.AddActivity(Scan(False, "Expired"), dm, sErr))
-            Dim ds = Store(host)
+            Dim ds = host.Store()
             Assert.Equal(3001, CInt(ds.Tables("Personnel").Select("ObjectID = 1002")(0)("AreaID")))
             Assert.Equal(0, CInt(ds.Tables("Door").Select("ObjectID = 4002")(0)("AdmitStatus")))
 
             dm = host.Start("trigger_admit_status_changes", "True")
             Assert.Equal(ACTIVITY_RESULT.HIT_PROCESSED_SUCCESSFUL, dm.AddActivity(Scan(True, ""), dm, sErr))
             Assert.Equal("", sErr)
-            ds = Store(host)
+            ds = host.Store()
             Dim grace = ds.Tables("Personnel").Select("ObjectID = 1002")(0)
             Assert.Equal(3002, CInt(grace("AreaID")))
             Assert.Equal(T0, grace("AreaAccessTime"))
@@ -72,7 +72,7 @@ Public Class ActivityTests
             host.Connect()
             Assert.True(dm.UpdateOccupancy(dm))
             Assert.Equal({$"-1|{T0}", $"1|{New DateTime(2026, 1, 12, 9, 30, 0)}", "|", "|"},
-                         Lines(host, "SELECT current_zone_id, current_zone_timestamp FROM users ORDER BY id"))
+                         host.Lines("SELECT current_zone_id, current_zone_timestamp FROM users ORDER BY id"))
         End Using
     End Sub
 
@@ -96,7 +96,7 @@ Public Class ActivityTests
             dm = host.Start("subscribe_journal", "True")
             host.Watch()
             dm.AddActivity(Scan(True, ""), dm, sErr)
-            Assert.Equal({"2|2|1|2|True"}, Lines(host, "SELECT user_id, door_id, zone_start_id, zone_end_id, entry_granted FROM badge_activities"))
+            Assert.Equal({"2|2|1|2|True"}, host.Lines("SELECT user_id, door_id, zone_start_id, zone_end_id, entry_granted FROM badge_activities"))
         End Using
     End Sub
 
@@ -111,13 +111,13 @@ Public Class ActivityTests
             Const sBadges As String = "SELECT u.active, b.invalid FROM badges b JOIN users u ON u.id = b.user_id WHERE u.external_id = '1001' ORDER BY b.id"
             ada.SetProperty("Disabled", True)
             srv.PersistObject(ada)
-            Assert.Equal({"True|", "True|Not Active Yet"}, Lines(host, sBadges))
+            Assert.Equal({"True|", "True|Not Active Yet"}, host.Lines(sBadges))
             Assert.True(dm.ProcessMessageQueue(dm))
-            Assert.Equal({"False|User Disabled", "False|Not Active Yet"}, Lines(host, sBadges))
+            Assert.Equal({"False|User Disabled", "False|Not Active Yet"}, host.Lines(sBadges))
             ada.SetProperty("Disabled", False)
             srv.PersistObject(ada)
             Assert.True(dm.ProcessMessageQueue(dm))
-            Assert.Equal({"True|", "True|Not Active Yet"}, Lines(host, sBadges))
+            Assert.Equal({"True|", "True|Not Active Yet"}, host.Lines(sBadges))
         End Using
     End Sub
 
@@ -135,7 +135,7 @@ Public Class ActivityTests
             Next
             dm.AddActivity(New BadgeActivityData With {.reader_id = 3, .user_id = 99, .badge_no = "1", .notes = "Expired", .timestamp = T0}, dm, sErr)
             Dim expected = cases.Where(Function(s, i) i Mod 2 = 1).Concat({"UnknownCard"})
-            Assert.Equal(expected, Store(host).Tables("JournalLog").Select("ObjectID > 13001", "ObjectID").
+            Assert.Equal(expected, host.Store().Tables("JournalLog").Select("ObjectID > 13001", "ObjectID").
                          Select(Function(r) XElement.Parse(r("XmlMessage")).Element("RejectCode").Value))
         End Using
     End Sub
@@ -154,11 +154,11 @@ Public Class ActivityTests
             ' Last sync an hour ago, min 3 hours: the row 2 hours old is read again, not the 4-hour one.
             dm = host.Start("min_journal_hours", "3", "last_activity_sync", Ago(1))
             Assert.True(dm.UpdateActivities(dm))
-            Assert.Equal({G(13103)}, Lines(host, sPulled))
+            Assert.Equal({G(13103)}, host.Lines(sPulled))
             ' Last sync 3 days ago, max 24 hours: the 30-hour-old row stays out.
             dm = host.Start("min_journal_hours", "0", "journal_hours", "24", "last_activity_sync", Ago(72))
             Assert.True(dm.UpdateActivities(dm))
-            Assert.Equal({G(13102), G(13103)}, Lines(host, sPulled))
+            Assert.Equal({G(13102), G(13103)}, host.Lines(sPulled))
         End Using
     End Sub
 
@@ -190,14 +190,4 @@ Public Class ActivityTests
         r("XmlMessage") = $"<Card><Direction>{sDirection}</Direction></Card>"
         ds.Tables("JournalLog").Rows.Add(r)
     End Sub
-
-    Private Shared Function Store(host As PluginHost) As DataSet
-        Dim ds As New DataSet
-        ds.ReadXml(host.StoreFile)
-        Return ds
-    End Function
-
-    Private Shared Function Lines(host As PluginHost, sSQL As String) As String()
-        Return host.Rows(sSQL).Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
-    End Function
 End Class

@@ -78,17 +78,28 @@ Public Class PluginHost
 
     ''' <summary>Changes the server store file; the plug-in's next connect reads it.</summary>
     Public Sub EditStore(edit As Action(Of DataSet))
-        Dim ds As New DataSet
-        ds.ReadXml(StoreFile)
+        Dim ds As DataSet = Store()
         edit(ds)
         ds.WriteXml(StoreFile, XmlWriteMode.WriteSchema)
     End Sub
+
+    ''' <summary>The server store as it is in its file now.</summary>
+    Public Function Store() As DataSet
+        Dim ds As New DataSet
+        ds.ReadXml(StoreFile)
+        Return ds
+    End Function
 
     Public Function Rows(sSQL As String) As DataRowCollection
         Dim sErr As String = ""
         Dim r As DataRowCollection = db.GetDataRowsBySQL(sSQL, Nothing, Nothing, sErr)
         Assert.True(r IsNot Nothing, sErr)
         Return r
+    End Function
+
+    ''' <summary>Each row of the query as one line, its columns joined by sSeparator.</summary>
+    Public Function Lines(sSQL As String, Optional sSeparator As String = "|") As String()
+        Return Rows(sSQL).Cast(Of DataRow).Select(Function(r) String.Join(sSeparator, r.ItemArray)).ToArray()
     End Function
 
     Public Function Value(sSQL As String) As Object

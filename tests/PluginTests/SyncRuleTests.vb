@@ -4,7 +4,7 @@ Imports Xunit
 Public Class SyncRuleTests
     ''' <summary>The first column of each row, joined with commas.</summary>
     Private Shared Function Ids(host As PluginHost, sSQL As String) As String
-        Return String.Join(",", host.Rows(sSQL).Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+        Return String.Join(",", host.Lines(sSQL))
     End Function
 
     Private Shared Function Row(ds As DataSet, sTable As String, iID As Integer) As DataRow

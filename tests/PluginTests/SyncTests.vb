@@ -5,7 +5,7 @@ Imports Xunit
 Public Class SyncTests
     ' The rows of a query, columns joined by "," and rows by ";".
     Private Shared Function Text(host As PluginHost, sSQL As String) As String
-        Return String.Join(";", host.Rows(sSQL).Cast(Of DataRow).Select(Function(r) String.Join(",", r.ItemArray)))
+        Return String.Join(";", host.Lines(sSQL, ","))
     End Function
 
     ' Sets up import 7 (sImportSQL on this test database into sTable) and starts the plug-in running it on partial syncs.
