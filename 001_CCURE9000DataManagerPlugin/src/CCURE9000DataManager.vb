@@ -463,22 +463,22 @@ Partial Public Class CCURE9000DataManager
                 Dim sCCUREJournalConnectionString As String = ""
 
                 Using dbCCUREJournal As DbConnection = g_dbConn.CreateDbConnection(sCCUREJournalConnectionString)
-                dbCCUREJournal.Open()
-                Using dbTrans As DbTransaction = dbCCUREJournal.BeginTransaction()
+                    dbCCUREJournal.Open()
+                    Using dbTrans As DbTransaction = dbCCUREJournal.BeginTransaction()
 
-                For Each r As DataRow In dssActivities.DataTable.Rows
-                    ' Rows that give Nothing are skipped. BadgeActivityData goes to the activity
-                    ' list. Every other result type is treated as a zone state change.
-                    Dim oResult As BaseData = ProcessJournalEntry(sender, r, dbCCUREJournal, dbTrans, dtTimeOut)
-                    If Not oResult Is Nothing Then
-                        If TypeOf oResult Is BadgeActivityData Then
-                            alBadgeActivities.Add(oResult)
-                        Else
-                            alStateChangeActivities.Add(oResult)
-                        End If
-                    End If
-                Next
-                End Using
+                        For Each r As DataRow In dssActivities.DataTable.Rows
+                            ' Rows that give Nothing are skipped. BadgeActivityData goes to the activity
+                            ' list. Every other result type is treated as a zone state change.
+                            Dim oResult As BaseData = ProcessJournalEntry(sender, r, dbCCUREJournal, dbTrans, dtTimeOut)
+                            If Not oResult Is Nothing Then
+                                If TypeOf oResult Is BadgeActivityData Then
+                                    alBadgeActivities.Add(oResult)
+                                Else
+                                    alStateChangeActivities.Add(oResult)
+                                End If
+                            End If
+                        Next
+                    End Using
                 End Using
             End If
             ' Events are raised only after every row is processed and only on success, so an

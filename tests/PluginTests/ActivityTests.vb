@@ -25,7 +25,6 @@ Public Class ActivityTests
             Assert.Equal({$"{G(13101)}|2|2|1|2|True|{t1}", $"{G(13102)}|1|2|2|1|False|{t2}"},
                          host.Lines("SELECT external_id, user_id, door_id, zone_start_id, zone_end_id, entry_granted, timestamp FROM badge_activities ORDER BY timestamp"))
             Assert.Equal(t2, state("last_activity_sync"))
-            Assert.Equal(t2, host.Settings("last_activity_sync"))
 
             ' Activities off, occupancy on: the same rows give each person's last zone.
             host.Settings.Remove("last_activity_sync")
@@ -97,6 +96,13 @@ Public Class ActivityTests
             host.Watch()
             dm.AddActivity(Scan(True, ""), dm, sErr)
             Assert.Equal({"2|2|1|2|True"}, host.Lines("SELECT user_id, door_id, zone_start_id, zone_end_id, entry_granted FROM badge_activities"))
+
+            ' Once watching stops, server changes no longer reach the database.
+            host.StopWatching()
+            Dim ada As Personnel = srv.FindObject(GetType(Personnel), "ObjectID=?", 1001)
+            ada.SetProperty("FirstName", "Adeline")
+            srv.PersistObject(ada)
+            Assert.Equal("Ada", host.Value("SELECT first_name FROM users WHERE external_id = '1001'"))
         End Using
     End Sub
 

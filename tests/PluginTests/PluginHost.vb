@@ -1,7 +1,6 @@
 Imports System.IO
 Imports CCURE9000DataManagerPlugin
 Imports MySqlConnector
-Imports Ralvaria.Models
 Imports Ralvaria.Utilities
 Imports Xunit
 
@@ -9,8 +8,7 @@ Imports Xunit
 
 ''' <summary>
 ''' Hosts the plug-in as the program does: a fresh test database with the schema, a copy of the
-''' sample server store (CROSSFIRE_DATA), the sample settings handed to SetSettings, and the log
-''' lines and stored records that come back.
+''' sample server store (CROSSFIRE_DATA), and the sample settings handed to SetSettings.
 ''' </summary>
 Public Class PluginHost
     Implements IDisposable
@@ -20,8 +18,6 @@ Public Class PluginHost
     Public ReadOnly StoreFile As String = Path.Combine(Path.GetTempPath(), "crossfire-test-" & Process.GetCurrentProcess().Id & ".xml")
     Public ReadOnly db As New cDb(ConnectionString)
     Public ReadOnly Settings As New Hashtable
-    Public ReadOnly Log As New List(Of String)
-    Public ReadOnly Stored As New Dictionary(Of String, List(Of BaseData))
     Public dm As CCURE9000DataManager
     Private m_bWatching As Boolean
 
@@ -51,11 +47,6 @@ Public Class PluginHost
         Next
         StopWatching()
         dm = New CCURE9000DataManager()
-        AddHandler dm.LoggedEvent, Sub(sender As Object, sMessage As String, eLogType As Logging.LOG_TYPE) Log.Add(sMessage)
-        AddHandler dm.RecordsStored, Sub(sender As Object, sTable As String, lst As List(Of BaseData), bRemoved As Boolean)
-                                         If Not Stored.ContainsKey(sTable) Then Stored(sTable) = New List(Of BaseData)
-                                         Stored(sTable).AddRange(lst)
-                                     End Sub
         dm.SetSettings(Settings, db)
         Return dm
     End Function
@@ -71,7 +62,7 @@ Public Class PluginHost
         m_bWatching = True
     End Sub
 
-    Private Sub StopWatching()
+    Public Sub StopWatching()
         If m_bWatching Then dm.StopWatchingTables()
         m_bWatching = False
     End Sub
@@ -102,6 +93,11 @@ Public Class PluginHost
         Return Rows(sSQL).Cast(Of DataRow).Select(Function(r) String.Join(sSeparator, r.ItemArray)).ToArray()
     End Function
 
+    ''' <summary>The rows of the query as one string, columns joined by "," and rows by ";".</summary>
+    Public Function Text(sSQL As String) As String
+        Return String.Join(";", Lines(sSQL, ","))
+    End Function
+
     Public Function Value(sSQL As String) As Object
         Dim r As DataRowCollection = Rows(sSQL)
         Return If(r.Count = 0, Nothing, r(0)(0))
@@ -112,7 +108,7 @@ Public Class PluginHost
     End Sub
 
     Private Shared Function FindRepoDir(sDir As String) As String
-        Do Until File.Exists(Path.Combine(sDir, "BackEnd.sln"))
+        Do Until File.Exists(Path.Combine(sDir, "BackEnd.slnx"))
             sDir = Path.GetDirectoryName(sDir.TrimEnd(Path.DirectorySeparatorChar))
         Loop
         Return sDir

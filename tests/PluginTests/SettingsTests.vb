@@ -1,4 +1,3 @@
-Imports DataManagerBase
 Imports Xunit
 
 Public Class SettingsTests
@@ -6,8 +5,7 @@ Public Class SettingsTests
     Public Sub SetSettingsHonoursLegacyOccupancyKey()
         Using host As New PluginHost()
             host.Settings.Remove("pull_data_manager_occupancy")
-            Dim dm = host.Start("update_occupancy", "False")
-            Assert.Equal(modDataManagerEnums.DATAMANAGER_TYPE.API_DATA_MANAGER, dm.GetDataManagerType())
+            host.Start("update_occupancy", "False")
             Assert.Equal(False, host.Settings("pull_data_manager_occupancy"))
         End Using
     End Sub

@@ -2,11 +2,6 @@ Imports SoftwareHouse.CrossFire.Common.ClientInterfaceLayer
 Imports Xunit
 
 Public Class SyncRuleTests
-    ''' <summary>The first column of each row, joined with commas.</summary>
-    Private Shared Function Ids(host As PluginHost, sSQL As String) As String
-        Return String.Join(",", host.Lines(sSQL))
-    End Function
-
     Private Shared Function Row(ds As DataSet, sTable As String, iID As Integer) As DataRow
         Return ds.Tables(sTable).Select("ObjectID = " & iID)(0)
     End Function
@@ -39,8 +34,8 @@ Public Class SyncRuleTests
                                Row(ds, "Credential", 2001)("ExpirationDateTime") = #2020-01-01#
                            End Sub)
             Assert.True(host.Start().UpdateTables(host.dm))
-            Assert.Equal("2001:Stolen,2002:,2003:Disabled,2004:Lost,2005:Expired,2006:Not Active Yet",
-                         Ids(host, "SELECT CONCAT(external_id, ':', invalid) FROM badges ORDER BY external_id"))
+            Assert.Equal("2001:Stolen;2002:;2003:Disabled;2004:Lost;2005:Expired;2006:Not Active Yet",
+                         host.Text("SELECT CONCAT(external_id, ':', invalid) FROM badges ORDER BY external_id"))
             Assert.Equal("2099-01-01 00:00:00/2099-12-31 00:00:00",
                          host.Value("SELECT CONCAT(activation_date, '/', expiration_date) FROM badges WHERE external_id = '2006'"))
         End Using
@@ -61,12 +56,12 @@ Public Class SyncRuleTests
                                            If sMessage = "Starting zones Sync" Then ClientServerConnection.Instance.ChangeUriAndConnect(New Uri("net.tcp://nosuchserver.invalid:1/"))
                                        End Sub
             Assert.False(dm.UpdatePartialTables(dm))
-            Assert.Equal("", Ids(host, "SELECT external_id FROM zones WHERE deleted_at IS NOT NULL"))
+            Assert.Equal("", host.Text("SELECT external_id FROM zones WHERE deleted_at IS NOT NULL"))
             Assert.True(host.Start().UpdatePartialTables(host.dm))
-            Assert.Equal("3002", Ids(host, "SELECT external_id FROM zones WHERE deleted_at IS NOT NULL"))
+            Assert.Equal("3002", host.Text("SELECT external_id FROM zones WHERE deleted_at IS NOT NULL"))
             Assert.True(host.dm.UpdateTables(host.dm))
-            Assert.Equal("1004", Ids(host, "SELECT external_id FROM users WHERE deleted_at IS NOT NULL"))
-            Assert.Equal("2001", Ids(host, "SELECT external_id FROM badges WHERE deleted_at IS NOT NULL"))
+            Assert.Equal("1004", host.Text("SELECT external_id FROM users WHERE deleted_at IS NOT NULL"))
+            Assert.Equal("2001", host.Text("SELECT external_id FROM badges WHERE deleted_at IS NOT NULL"))
         End Using
     End Sub
 
@@ -74,7 +69,7 @@ Public Class SyncRuleTests
     Public Sub IgnoredDisabledPersonnelStayOut()
         Using host As New PluginHost()
             Assert.True(host.Start("ignore_disabled_personnel", "True").UpdateTables(host.dm))
-            Assert.Equal("1001,1002,1004", Ids(host, "SELECT external_id FROM users ORDER BY external_id"))
+            Assert.Equal("1001;1002;1004", host.Text("SELECT external_id FROM users ORDER BY external_id"))
         End Using
     End Sub
 
@@ -82,10 +77,10 @@ Public Class SyncRuleTests
     Public Sub PaginationBringsEveryPageAndDeletesAcrossPages()
         Using host As New PluginHost()
             Assert.True(host.Start("enable_pagination", "True", "pagination_size", "2").UpdateTables(host.dm))
-            Assert.Equal("1001,1002,1003,1004", Ids(host, "SELECT external_id FROM users ORDER BY external_id"))
+            Assert.Equal("1001;1002;1003;1004", host.Text("SELECT external_id FROM users ORDER BY external_id"))
             host.EditStore(Sub(ds) Drop(ds, "Personnel", 1002))
             Assert.True(host.dm.UpdateTables(host.dm))
-            Assert.Equal("1002", Ids(host, "SELECT external_id FROM users WHERE deleted_at IS NOT NULL"))
+            Assert.Equal("1002", host.Text("SELECT external_id FROM users WHERE deleted_at IS NOT NULL"))
         End Using
     End Sub
 
@@ -93,11 +88,11 @@ Public Class SyncRuleTests
     Public Sub LoopThroughGroupsStillBringsMembersAndReaders()
         Using host As New PluginHost()
             Assert.True(host.Start("loop_through_groups", "True").UpdateTables(host.dm))
-            Assert.Equal("1001>5001,1002>5001,1004>5002",
-                         Ids(host, "SELECT CONCAT(u.external_id, '>', g.external_id) FROM groups_users x JOIN users u ON u.id = x.user_id " &
+            Assert.Equal("1001>5001;1002>5001;1004>5002",
+                         host.Text("SELECT CONCAT(u.external_id, '>', g.external_id) FROM groups_users x JOIN users u ON u.id = x.user_id " &
                                    "JOIN `groups` g ON g.id = x.group_id WHERE x.deleted_at IS NULL ORDER BY 1"))
-            Assert.Equal("5001>7001,5001>7002,5001>7003,5001>7004,5002>7001,5002>7002",
-                         Ids(host, "SELECT CONCAT(g.external_id, '>', r.external_id) FROM groups_readers x JOIN readers r ON r.id = x.reader_id " &
+            Assert.Equal("5001>7001;5001>7002;5001>7003;5001>7004;5002>7001;5002>7002",
+                         host.Text("SELECT CONCAT(g.external_id, '>', r.external_id) FROM groups_readers x JOIN readers r ON r.id = x.reader_id " &
                                    "JOIN `groups` g ON g.id = x.group_id WHERE x.deleted_at IS NULL ORDER BY 1"))
         End Using
     End Sub
@@ -107,9 +102,9 @@ Public Class SyncRuleTests
         Using host As New PluginHost()
             Dim sSQL As String = "SELECT CONCAT(external_id, ':', is_visitor, is_host, ':', host_id) FROM users ORDER BY external_id"
             Assert.True(host.Start("map_visitor_fields", "True").UpdateTables(host.dm))
-            Assert.Equal("1001:01:-1,1002:00:-1,1003:00:-1,1004:10:-1", Ids(host, sSQL))
+            Assert.Equal("1001:01:-1;1002:00:-1;1003:00:-1;1004:10:-1", host.Text(sSQL))
             Assert.True(host.Start("map_visitor_fields", "False").UpdateTables(host.dm))
-            Assert.Equal("1001:00:-1,1002:00:-1,1003:00:-1,1004:00:-1", Ids(host, sSQL))
+            Assert.Equal("1001:00:-1;1002:00:-1;1003:00:-1;1004:00:-1", host.Text(sSQL))
         End Using
     End Sub
 
