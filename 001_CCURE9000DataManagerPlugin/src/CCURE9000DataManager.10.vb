@@ -190,12 +190,12 @@ Partial Public Class CCURE9000DataManager
             ' This holds the scan time converted to local time, and that same value is sent as
             ' both MessageUTC and ServerUTC.
             Dim dtUTC As DateTime = obj.timestamp.ToLocalTime
-            DateTime.SpecifyKind(dtUTC, DateTimeKind.Unspecified)
+            dtUTC = DateTime.SpecifyKind(dtUTC, DateTimeKind.Unspecified)
             j.MessageUTC = dtUTC
             j.ServerUTC = dtUTC
-            ' The offset is in minutes and the sign is dropped. For example, UTC-5 and UTC+5
-            ' both give 300.
-            j.MessageLocaleOffset = Math.Abs(TimeZoneInfo.Local.GetUtcOffset(DateTime.Now).TotalMinutes)
+            ' The offset is in minutes and keeps its sign. For example, UTC-5 gives -300 and
+            ' UTC+5 gives 300.
+            j.MessageLocaleOffset = TimeZoneInfo.Local.GetUtcOffset(DateTime.Now).TotalMinutes
             If Not vUser Is Nothing Then
                 j.PrimaryObject = vUser
                 j.PrimaryObjectName = vUser.Property("Name") & " (CardNumber: " & obj.badge_no & ")" & IIf(bMuster, " for MUSTER ", "")
@@ -265,7 +265,7 @@ Partial Public Class CCURE9000DataManager
                 'if Reader not found, then reason should be Unknown card
                 If bNoUser Then
                     sReason = "UnknownCard"
-                ElseIf sNotes.ToUpper.StartsWith("DENY") OrElse sNotes.ToUpper.StartsWith("ACCESS DENIED") Then
+                ElseIf (sNotes.ToUpper.StartsWith("DENY") AndAlso Not sNotes.ToUpper.Contains("DENY ANTIPASSBACK")) OrElse sNotes.ToUpper.StartsWith("ACCESS DENIED") Then
                     sReason = "Clearance"
                 ElseIf sNotes.ToUpper.Contains("EXPIRED") Then
                     sReason = "Expired"
@@ -374,7 +374,7 @@ Partial Public Class CCURE9000DataManager
                     ' Only the first fingerprints mapping is adjusted for a partial import.
                     ' Other tables run their full import_sql.
                     If NullToString(mdr("table_name"), "").ToLower = "fingerprints" Then
-                        Dim sSelectstatement As String = "SELECT TOP 1 MAX(external_id) external_id, MAX(created_at) as created_at FROM fingerprints WHERE external_id IS NOT NULL GROUP BY created_at"
+                        Dim sSelectstatement As String = "SELECT MAX(external_id) external_id, MAX(created_at) as created_at FROM fingerprints WHERE external_id IS NOT NULL"
                         Dim sel As DataTable = g_dbConn.GetDataTableBySQL(sSelectstatement)
                         If Not sel Is Nothing AndAlso sel.Rows.Count > 0 Then
                             Dim dtDefault As DateTime = NullToDate(sel.Rows(0).Item("created_at")).ToLocalTime
@@ -384,8 +384,8 @@ Partial Public Class CCURE9000DataManager
                             ' The filter is appended to import_sql, so that SQL must not
                             ' already end in a WHERE clause. For example, max 1200 gives
                             ' "WHERE cardId > 1200 OR lastUpdate > CAST('<date> <time>' as
-                            ' DATETIME)". The date text follows the current culture.
-                            sOldWhere += " WHERE cardId > " & iMaxCardID & " OR lastUpdate > CAST('" & dtDefault.ToShortDateString & " " & dtDefault.ToShortTimeString & "' as DATETIME) "
+                            ' DATETIME)". The date text is yyyy-MM-dd HH:mm:ss, whatever the culture.
+                            sOldWhere += " WHERE cardId > " & iMaxCardID & " OR lastUpdate > CAST('" & dtDefault.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "' as DATETIME) "
                             ' The change is made in place on the mapping row that sdi receives
                             ' below.
                             mdr("import_sql") = sOldWhere

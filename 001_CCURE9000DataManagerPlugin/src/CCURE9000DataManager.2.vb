@@ -92,11 +92,11 @@ Partial Public Class CCURE9000DataManager
                 'if the import ID is 0 or less  - don't run an import, that way we can keep settings on and off just be switching values, 
                 'instead of uninstalling it, will be cleaner in the future if this ends up in a product
                 If bFullSync And m_iFullSyncImport > 0 Then
-                    ' The import runs whether or not the earlier steps succeeded, and its result
-                    ' replaces bRes.
-                    bRes = RunImportByID(sender, m_iFullSyncImport, False)
+                    ' The import runs whether or not the earlier steps succeeded; an earlier
+                    ' failure still fails the sync.
+                    bRes = RunImportByID(sender, m_iFullSyncImport, False) And bRes
                 ElseIf Not bFullSync And m_iPartialSyncImport > 0 Then
-                    bRes = RunImportByID(sender, m_iPartialSyncImport, True)
+                    bRes = RunImportByID(sender, m_iPartialSyncImport, True) And bRes
                 End If
             End If
 

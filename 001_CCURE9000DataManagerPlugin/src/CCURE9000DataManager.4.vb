@@ -150,7 +150,7 @@ Partial Public Class CCURE9000DataManager
                 End If
             End If
         Next
-
+        Return True
     End Function
 
     ''' <summary>
@@ -417,10 +417,10 @@ Partial Public Class CCURE9000DataManager
                     For Each objValue As Object In CType(oValue, IEnumerable)
                         sOut &= " - " & objValue
                     Next
+                    sOut &= vbCrLf
                 Else
                     sOut &= prop.Name & ": " & If(oValue IsNot Nothing, oValue.ToString(), "null") & vbCrLf
                 End If
-                sOut &= prop.Name & ": " & If(oValue IsNot Nothing, oValue.ToString(), "null") & vbCrLf
             Catch ex As OperationCanceledException
                 Throw ex
             Catch ex As Exception

@@ -279,9 +279,8 @@ Partial Public Class CCURE9000DataManager
             End If
 
             ' This query fetches only ObjectID to get the total count that bounds the page loop.
-            ' It has no Disabled filter, so when disabled personnel are ignored the count includes
-            ' them and the loop ends on an empty page instead.
-            Dim SearchCriteria As New SoftwareHouse.CrossFire.Common.Core.CollectionCriteria(GetType(SoftwareHouse.NextGen.Common.SecurityObjects.Personnel), Nothing, Nothing, cols, SoftwareHouse.CrossFire.Common.Core.CollectionOptions.WITH_HINT)
+            ' It takes the same Disabled filter as the pages, so the count matches what they bring.
+            Dim SearchCriteria As New SoftwareHouse.CrossFire.Common.Core.CollectionCriteria(GetType(SoftwareHouse.NextGen.Common.SecurityObjects.Personnel), whereCriteria, Nothing, cols, SoftwareHouse.CrossFire.Common.Core.CollectionOptions.WITH_HINT)
             Dim sResult As Object = ClientServerConnection.Instance.FindCollection(SearchCriteria)
 
             Dim iTotalCount As Integer = 0
@@ -384,62 +383,60 @@ Partial Public Class CCURE9000DataManager
 
                                 If m_bUsePersonnelTypeForCompany Or Not String.IsNullOrWhiteSpace(Me.m_sAdditionalUDFForBadge) Then
 
-                                    Dim oDbConn As DbConnection = Nothing
-                                    oDbConn = g_dbConn.CreateDbConnection("")
+                                    Using oDbConn As DbConnection = g_dbConn.CreateDbConnection("")
 
-                                    oDbConn.Open()
+                                        oDbConn.Open()
 
-                                    Dim companiesMapping As Hashtable = Nothing
-                                    ' get companies table in id=external Id
-                                    If m_bUsePersonnelTypeForCompany AndAlso lsUpdatedUsersFull.Count > 0 Then
-                                        companiesMapping = GetTableMappingsIntoHashTable(sender, "companies", "external_id", False, oDbConn, Nothing)
-                                    End If
-
-                                    For Each user As UserData In lsUpdatedUsersFull
-                                        If m_bUsePersonnelTypeForCompany Then
-                                            ' A personnel type with no matching company gives
-                                            ' Nothing from the Hashtable, and CInt(Nothing) is 0,
-                                            ' so such users get company_id 0. companiesMapping is
-                                            ' only Nothing when the buffer is empty, and then this
-                                            ' loop has no users.
-                                            user.company_id = CInt(companiesMapping(user.external_data_2))
+                                        Dim companiesMapping As Hashtable = Nothing
+                                        ' get companies table in id=external Id
+                                        If m_bUsePersonnelTypeForCompany AndAlso lsUpdatedUsersFull.Count > 0 Then
+                                            companiesMapping = GetTableMappingsIntoHashTable(sender, "companies", "external_id", False, oDbConn, Nothing)
                                         End If
-                                        If Not String.IsNullOrWhiteSpace(Me.m_sAdditionalUDFForBadge) Then
-                                            ' The badge key is the prefix, an underscore and the
-                                            ' user ID. Prefix P and user 1234 give "P_1234".
-                                            Dim sUserBadgeUDFID As String = Me.m_sAdditionalUDFForBadge & "_" & user.external_id
-                                            Dim userBadgeUDFBaseID As Integer = g_dbConn.GetIDFromField(sUserBadgeUDFID, "badges", "external_id", -1, False, oDbConn, Nothing, False)
-                                            ' A badge with this key that exists locally but was
-                                            ' not mapped into lstUDFBadges during this run, across
-                                            ' all pages so far, is queued for removal.
-                                            If userBadgeUDFBaseID <> -1 Then
 
-                                                'Add the badge to list for removal when the prefix is the same for a removed or disabled badge... 
-                                                'ISSUE: A user with multiple badges can run into the issue of matching prefixes so when we are removing the items 
-                                                'we should check if it matches a user id's badge ID here as well. If this scenario happens we should not remove this badge type.
-                                                Dim UdfBadgeExist As Boolean = False
+                                        For Each user As UserData In lsUpdatedUsersFull
+                                            If m_bUsePersonnelTypeForCompany Then
+                                                ' A personnel type with no matching company gives
+                                                ' Nothing from the Hashtable, and CInt(Nothing) is 0,
+                                                ' so such users get company_id 0. companiesMapping is
+                                                ' only Nothing when the buffer is empty, and then this
+                                                ' loop has no users.
+                                                user.company_id = CInt(companiesMapping(user.external_data_2))
+                                            End If
+                                            If Not String.IsNullOrWhiteSpace(Me.m_sAdditionalUDFForBadge) Then
+                                                ' The badge key is the prefix, an underscore and the
+                                                ' user ID. Prefix P and user 1234 give "P_1234".
+                                                Dim sUserBadgeUDFID As String = Me.m_sAdditionalUDFForBadge & "_" & user.external_id
+                                                Dim userBadgeUDFBaseID As Integer = g_dbConn.GetIDFromField(sUserBadgeUDFID, "badges", "external_id", -1, False, oDbConn, Nothing, False)
+                                                ' A badge with this key that exists locally but was
+                                                ' not mapped into lstUDFBadges during this run, across
+                                                ' all pages so far, is queued for removal.
+                                                If userBadgeUDFBaseID <> -1 Then
 
-                                                For Each badge As Ralvaria.Models.BadgeData In lstUDFBadges
-                                                    If badge.external_id = sUserBadgeUDFID Then
-                                                        UdfBadgeExist = True
-                                                        Exit For
+                                                    'Add the badge to list for removal when the prefix is the same for a removed or disabled badge... 
+                                                    'ISSUE: A user with multiple badges can run into the issue of matching prefixes so when we are removing the items 
+                                                    'we should check if it matches a user id's badge ID here as well. If this scenario happens we should not remove this badge type.
+                                                    Dim UdfBadgeExist As Boolean = False
+
+                                                    For Each badge As Ralvaria.Models.BadgeData In lstUDFBadges
+                                                        If badge.external_id = sUserBadgeUDFID Then
+                                                            UdfBadgeExist = True
+                                                            Exit For
+                                                        End If
+                                                    Next
+
+                                                    If Not UdfBadgeExist Then
+                                                        Dim badgeUDF As New Ralvaria.Models.BadgeData
+                                                        badgeUDF.id = userBadgeUDFBaseID
+                                                        badgeUDF.external_id = sUserBadgeUDFID
+
+                                                        lstUDFBadgesRemoved.Add(badgeUDF)
                                                     End If
-                                                Next
-
-                                                If Not UdfBadgeExist Then
-                                                    Dim badgeUDF As New Ralvaria.Models.BadgeData
-                                                    badgeUDF.id = userBadgeUDFBaseID
-                                                    badgeUDF.external_id = sUserBadgeUDFID
-
-                                                    lstUDFBadgesRemoved.Add(badgeUDF)
                                                 End If
                                             End If
-                                        End If
 
-                                    Next
-                                    oDbConn.Close()
-                                    oDbConn.Dispose()
-                                    oDbConn = Nothing
+                                        Next
+                                        oDbConn.Close()
+                                    End Using
                                 End If
 
                                 If lsUpdatedUsersFull.Count > 0 Then
@@ -453,6 +450,8 @@ Partial Public Class CCURE9000DataManager
                                 End If
                             End If
                         Next
+                    Catch ex As OperationCanceledException
+                        Throw ex
                     Catch ex As Exception
                         RaiseLoggedEvent(sender, GetExceptionText(ex, 25), LOG_TYPE.DISK_AND_EVENT_LOG)
                         Return False
@@ -488,17 +487,16 @@ Partial Public Class CCURE9000DataManager
             Try
                 If lstUDFBadges.Count > 0 Then
                     RaiseLoggedEvent(sender, "UDF Badge Mapping for User IDs", LOG_TYPE.TRACE)
-                    Dim pDBConn As DbConnection = g_dbConn.CreateDbConnection("")
-                    pDBConn.Open()
-                    For Each badges As Ralvaria.Models.BadgeData In lstUDFBadges
-                        ' Each UDF badge gets the local user whose external_id matches its
-                        ' external_data, or -1 if there is none. A failure here is only logged and
-                        ' does not fail the sync.
-                        badges.user_id = g_dbConn.GetIDFromField(badges.external_data, "users", "external_id", -1, False, pDBConn, Nothing, False)
-                    Next
-                    pDBConn.Close()
-                    pDBConn.Dispose()
-                    pDBConn = Nothing
+                    Using pDBConn As DbConnection = g_dbConn.CreateDbConnection("")
+                        pDBConn.Open()
+                        For Each badges As Ralvaria.Models.BadgeData In lstUDFBadges
+                            ' Each UDF badge gets the local user whose external_id matches its
+                            ' external_data, or -1 if there is none. A failure here is only logged and
+                            ' does not fail the sync.
+                            badges.user_id = g_dbConn.GetIDFromField(badges.external_data, "users", "external_id", -1, False, pDBConn, Nothing, False)
+                        Next
+                        pDBConn.Close()
+                    End Using
 
                 End If
             Catch ex As OperationCanceledException

@@ -54,8 +54,9 @@ Partial Public Class CCURE9000DataManager
                 userData.is_visitor = lstVisitorPersonnelTypes.Contains(NullToInteger(p("PersonnelTypeID"), -1))
             Else
                 'fix for CCUC-2134 get lstVisitorPersonnelTypes from CCURE if resync data is called before calling get userlast zone data
-                Dim personnelTypeObj As Object = ClientServerConnection.Instance().FindObject(GetType(PersonnelType), "ObjectID=?", CInt(p("PersonnelTypeID")))
-                ' If the personnel type is not found, is_visitor keeps its default.
+                Dim personnelTypeObj As Object = ClientServerConnection.Instance().FindObject(GetType(PersonnelType), "ObjectID=?", NullToInteger(p("PersonnelTypeID"), -1))
+                ' If the personnel type is not found (a null PersonnelTypeID becomes -1),
+                ' is_visitor keeps its default.
                 If personnelTypeObj IsNot Nothing Then
                     Dim oPersonnelType As PersonnelType = personnelTypeObj
                     userData.is_visitor = oPersonnelType.CanBeVisitor
@@ -244,7 +245,7 @@ Partial Public Class CCURE9000DataManager
             Dim rows As DataRowCollection
 
             'get the doorID and the zone1_id and zone2_id fro the gotten door
-            rows = g_dbConn.GetDataRowsBySQL("SELECT id, zone_1_id, zone_2_id FROM doors WHERE external_data = '" & doorGUID.Replace("'", "''") & "'", conn, trans, dberror)
+            rows = g_dbConn.GetDataRowsBySQL("SELECT id, zone_1_id, zone_2_id FROM doors WHERE external_data = '" & (GetExternalIDPrefix() & doorGUID).Replace("'", "''") & "'", conn, trans, dberror)
 
             If rows Is Nothing Then
                 RaiseLoggedEvent(sender, "Unable to query XPE db: " & dberror, LOG_TYPE.WRN)
@@ -333,9 +334,9 @@ Partial Public Class CCURE9000DataManager
             badge_activity.entry_granted = IIf(mpeArgs.MessageType = "CardAdmitted", True, False)
             badge_activity.notes = NullToString(mpeArgs.MessageType, "")
             badge_activity.user_name = NullToString(ccureUserObject.Item("Name"), "")
-            ' user_id is -1 when no user has this prefixed GUID. The duplicate check below is
-            ' then skipped.
-            badge_activity.user_id = g_dbConn.GetIDFromField(GetExternalIDPrefix() & ccureUserObject.Item("GUID").ToString, "users", "external_data", -1, True, conn, trans, False)
+            ' Users keep the bare GUID in external_data. user_id is -1 when no user has it. The
+            ' duplicate check below is then skipped.
+            badge_activity.user_id = g_dbConn.GetIDFromField(ccureUserObject.Item("GUID").ToString, "users", "external_data", -1, True, conn, trans, False)
             badge_activity.external_data = GetExternalIDPrefix() & ccureUserObject.Item("GUID").ToString
 
             For Each msg In mpeArgs.messages

@@ -37,9 +37,9 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
         End If
 
         Dim sErrMsg As String = ""
-        ' The door is matched on external_data. Single quotes are doubled so the identity fits
-        ' inside the string literal.
-        Dim sSql As String = "SELECT id, zone_1_id, zone_2_id FROM doors WHERE external_data = '" & objDoor.Replace("'", "''") & "'"
+        ' The door is matched on its prefixed external_data. Single quotes are doubled so the
+        ' identity fits inside the string literal.
+        Dim sSql As String = "SELECT id, zone_1_id, zone_2_id FROM doors WHERE external_data = '" & (GetExternalIDPrefix() & objDoor).Replace("'", "''") & "'"
         Dim dataDoor As System.Data.DataRowCollection = Me.g_dbConn.GetDataRowsBySQL(sSql, conn, trans, sErrMsg)
 
         If dataDoor Is Nothing Then
@@ -166,7 +166,7 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
             If Not String.IsNullOrEmpty(m_sClearanceGroup) And m_iDefaultClearanceProfileID <> -1 Then
                 Dim sExtIDCriteria As String = ""
                 If GetExternalIDPrefix() <> "" Then
-                    sExtIDCriteria = " external_id LIKE '" & GetExternalIDPrefix() & "%'"
+                    sExtIDCriteria = " AND users.external_id LIKE '" & GetExternalIDPrefix().Replace("'", "''") & "%'"
                 End If
 
                 RaiseLoggedEvent(sender, "Updating Default Clearances User Profiles", LOG_TYPE.MESSAGE_DEBUG)
@@ -181,7 +181,7 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
           AND groups_users.external_id IS NOT NULL 
           AND groups.external_id IS NOT NULL
           AND users.external_id IS NOT NULL 
-          AND users.deleted_at IS NULL"
+          AND users.deleted_at IS NULL" & sExtIDCriteria
 
                 ' Only live, externally sourced users and memberships count toward the clearance
                 ' group.
@@ -222,10 +222,10 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
                     ' Only users holding the clearance profile are set back to the default
                     ' profile. Users on any other profile are left alone, as are users in the ids
                     ' list.
-                    sqlNotCleared = "UPDATE users set user_profile_id=" & m_iDefaultUserProfileID & " WHERE ID NOT IN(" & ids & ") AND user_profile_id = " & m_iDefaultClearanceProfileID
+                    sqlNotCleared = "UPDATE users set user_profile_id=" & m_iDefaultUserProfileID & " WHERE ID NOT IN(" & ids & ") AND user_profile_id = " & m_iDefaultClearanceProfileID & sExtIDCriteria
                 Else
                     'if there were no rows, then everyone needs their clearance profile ID set back to normal user ID.
-                    sqlNotCleared = "UPDATE users set user_profile_id=" & m_iDefaultUserProfileID & " WHERE user_profile_id = " & m_iDefaultClearanceProfileID
+                    sqlNotCleared = "UPDATE users set user_profile_id=" & m_iDefaultUserProfileID & " WHERE user_profile_id = " & m_iDefaultClearanceProfileID & sExtIDCriteria
                 End If
 
                 Dim iUsersChanged2 As Integer = g_dbConn.ExecuteNonQuery(sqlNotCleared)
@@ -262,13 +262,14 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
             objResult = ClientServerConnection.Instance.FindCollection(GetType(CHUIDFormat), "")
             If objResult Is Nothing OrElse TypeOf objResult Is ServerResult Then
                 Dim objFaultResult As ServerResult = CType(objResult, ServerResult)
-                If (objFaultResult IsNot Nothing AndAlso objFaultResult.Exception Is Nothing) And Not objFaultResult.Fault Is Nothing Then
+                If (objFaultResult IsNot Nothing AndAlso objFaultResult.Exception Is Nothing) AndAlso Not objFaultResult.Fault Is Nothing Then
                     RaiseLoggedEvent(sender, "Invalid CHUID Result. Using Thumbnail for user id:" & ControlChars.NewLine & objFaultResult.Fault.Message, LOG_TYPE.MESSAGE)
-                ElseIf objFaultResult.Exception IsNot Nothing Then
+                ElseIf objFaultResult IsNot Nothing AndAlso objFaultResult.Exception IsNot Nothing Then
                     RaiseLoggedEvent(sender, "Invalid CHUID Result. Using Thumbnail for user id:" & ControlChars.NewLine & objFaultResult.Exception.Message, LOG_TYPE.MESSAGE)
                 Else
                     RaiseLoggedEvent(sender, "Invalid CHUID Result. Using Thumbnail for user id:", LOG_TYPE.MESSAGE)
                 End If
+                Return
             End If
 
             m_htCHUIDs = New Hashtable
@@ -412,9 +413,9 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
         Catch ex As OperationCanceledException
             Throw ex
         Catch exc As Exception
-            ' A failure here is logged at debug level, and the partly filled badge is still
-            ' returned below.
-            RaiseLoggedEvent(sender, "Error in MapBadgeData: " & exc.ToString(), LOG_TYPE.MESSAGE_DEBUG)
+            ' A failure here is logged as an error and drops the badge, as a CHUID failure does.
+            RaiseLoggedEvent(sender, "Error in MapBadgeData: " & exc.ToString(), LOG_TYPE.MESSAGE_ERROR)
+            Return Nothing
         End Try
 
         Return badge

@@ -94,9 +94,9 @@ Partial Public Class CCURE9000DataManager
         activityData.notes = NullToString(j("LogType"), "")
         activityData.user_name = NullToString(j("PrimaryObjectName"), "")
         Dim intId As Integer = -1
-        Dim primaryObjId As String = GetExternalIDPrefix & j("PrimaryObjectIdentity").ToString
-        ' Badge activity matches users on external_data, while group membership matches on
-        ' external_id; -1 means no user.
+        Dim primaryObjId As String = j("PrimaryObjectIdentity").ToString
+        ' Badge activity matches users on external_data (the bare GUID), while group membership
+        ' matches on external_id; -1 means no user.
         activityData.user_id = g_dbConn.GetIDFromField(primaryObjId, "users", "external_data", intId, True, conn, trans)
         activityData.external_data = GetExternalIDPrefix & j("PrimaryObjectIdentity").ToString
         activityData.full_text = j("XmlMessage") 'Activity message in XML.
@@ -233,7 +233,7 @@ Partial Public Class CCURE9000DataManager
             For Each d As DoorData In lstDoorData
                 If d.external_id = GetExternalIDPrefix() & ccureDoorArea("DoorID") Then
                     ' LinkType. 1 = Zone1Zone2Dual, 2 = Zone1Only, 3 = Zone2Only
-                    If ccureDoorArea("LinkType") = 1 Then
+                    If ccureDoorArea("LinkType") = 1 OrElse ccureDoorArea("LinkType") = 3 Then
                         d.zone_2_id = g_dbConn.GetIDFromField(GetExternalIDPrefix() & ccureDoorArea("AreaID"), "zones", "external_id", -1, False, conn, Nothing)
                     Else
                         d.zone_1_id = g_dbConn.GetIDFromField(GetExternalIDPrefix() & ccureDoorArea("AreaID"), "zones", "external_id", -1, False, conn, Nothing)

@@ -275,10 +275,10 @@ Partial Public Class CCURE9000DataManager
             Return Nothing
         End If
 
-        Dim collBadges As IDataServiceCollection = ClientServerConnection.Instance.FindCollection(GetType(Credential), Nothing, Nothing)
+        Dim collBadges As Object = ClientServerConnection.Instance.FindCollection(GetType(Credential), Nothing, Nothing)
 
-        ' A Nothing result gives Nothing rather than an empty table.
-        If Not collBadges Is Nothing Then
+        ' A Nothing or fault result gives Nothing rather than an empty table.
+        If TypeOf collBadges Is IDataServiceCollection Then
             Return collBadges.DataTable
 
         Else
@@ -299,7 +299,7 @@ Partial Public Class CCURE9000DataManager
         Dim bOK As Boolean = False
         'test for wired state in case we're already connected
         Try
-            Call PingCCUREServerAndEnsureConnected(sErr)
+            bOK = PingCCUREServerAndEnsureConnected(sErr)
         Catch ex As OperationCanceledException
             Throw ex
         Catch ex As Exception

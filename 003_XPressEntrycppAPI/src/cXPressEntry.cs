@@ -558,6 +558,7 @@ namespace XPressEntrycppAPI
 				
 				// Before the first reload the connection is not cached, but the online marking
 				// below still runs. It finds nothing when the caches are null.
+				lock (m_lockConnectedReaders)
 				if (connectedReaders != null)
 				{
 					connectedReaders.Add(name);

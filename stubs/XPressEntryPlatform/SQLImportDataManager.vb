@@ -425,7 +425,7 @@ Namespace SQLImportDataManagerPlugin
             End Using
         End Function
 
-        ' Drains the queue into one list of records, post-processes it and stores it. False if any message failed.
+        ' Drains the queue into one list of records, post-processes it and stores it. False if any message or the post-processing failed.
         Public Function ProcessMessageQueue(sender As Object) As Boolean
             Dim bOK As Boolean = True
             Dim lst As New List(Of BaseData)
@@ -457,7 +457,7 @@ Namespace SQLImportDataManagerPlugin
                 If conn IsNot Nothing Then conn.Dispose()
             End Try
             If lst.Count > 0 Then
-                PostProcessMessageQueueEvents(lst)
+                bOK = PostProcessMessageQueueEvents(lst) And bOK
                 RaiseMessageQueueDataChanged(sender, lst)
             End If
             Return bOK

@@ -36,6 +36,29 @@ Public Class ActivityTests
     End Sub
 
     <Fact>
+    Public Sub ExternalIdPrefixStillMatchesJournalUsersAndDoors()
+        Using host As New PluginHost()
+            Dim dm = host.Start("external_id_prefix", "X")
+            Assert.True(dm.UpdateTables(dm))
+            Dim t1 = Ago(1)
+            host.EditStore(Sub(ds) AddJournal(ds, 13101, t1, True, 1002, 4002, "InDirection"))
+            Assert.True(dm.UpdateActivities(dm))
+            Const sActivities As String = "SELECT user_id, door_id, zone_start_id, zone_end_id FROM badge_activities ORDER BY timestamp"
+            Assert.Equal({"2|2|1|2"}, host.Lines(sActivities))
+            host.Settings.Remove("last_activity_sync")
+            dm = host.Start("pull_data_manager_activities", "False")
+            Assert.True(dm.UpdateActivities(dm))
+            Assert.Equal($"2|{t1}", String.Join("|", host.Lines("SELECT current_zone_id, current_zone_timestamp FROM users WHERE external_id = 'X1002'")))
+            ' The journal event the server raises for a scan.
+            dm = host.Start("pull_data_manager_activities", "True", "subscribe_journal", "True")
+            host.Watch()
+            Dim sErr As String = ""
+            Assert.Equal(ACTIVITY_RESULT.HIT_PROCESSED_SUCCESSFUL, dm.AddActivity(Scan(True, ""), dm, sErr))
+            Assert.Equal({"2|2|1|2", "2|2|1|2"}, host.Lines(sActivities))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AddActivityJournalsScanAndUpdatesPersonAndDoor()
         Using host As New PluginHost()
             Dim dm = host.Start()

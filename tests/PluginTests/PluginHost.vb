@@ -2,6 +2,7 @@ Imports System.IO
 Imports CCURE9000DataManagerPlugin
 Imports MySqlConnector
 Imports Ralvaria.Utilities
+Imports SoftwareHouse.CrossFire.Common.ClientInterfaceLayer
 Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -33,6 +34,7 @@ Public Class PluginHost
             End Using
         End Using
         File.Copy(Path.Combine(RepoDir, "example", "crossfire.xml"), StoreFile, True)
+        Disconnect()
         Environment.SetEnvironmentVariable("CROSSFIRE_DATA", StoreFile)
         For Each sLine As String In File.ReadAllLines(Path.Combine(RepoDir, "example", "settings.txt"))
             Dim i As Integer = sLine.IndexOf("="c)
@@ -72,6 +74,12 @@ Public Class PluginHost
         Dim ds As DataSet = Store()
         edit(ds)
         ds.WriteXml(StoreFile, XmlWriteMode.WriteSchema)
+        Disconnect()
+    End Sub
+
+    ''' <summary>Drops the server connection, so the plug-in's next status check connects again.</summary>
+    Public Shared Sub Disconnect()
+        ClientServerConnection.Instance.ChangeUriAndConnect(New Uri("net.tcp://nosuchserver.invalid:1/"))
     End Sub
 
     ''' <summary>The server store as it is in its file now.</summary>

@@ -1,4 +1,5 @@
 Imports SoftwareHouse.CrossFire.Common.ClientInterfaceLayer
+Imports SoftwareHouse.NextGen.Common.SecurityObjects
 Imports Xunit
 
 Public Class SyncRuleTests
@@ -32,9 +33,11 @@ Public Class SyncRuleTests
             host.EditStore(Sub(ds)
                                Row(ds, "Credential", 2001)("Stolen") = True
                                Row(ds, "Credential", 2001)("ExpirationDateTime") = #2020-01-01#
+                               ' A badge whose Lost flag can't be read is left out.
+                               Row(ds, "Credential", 2002)("Lost") = DBNull.Value
                            End Sub)
             Assert.True(host.Start().UpdateTables(host.dm))
-            Assert.Equal("2001:Stolen;2002:;2003:Disabled;2004:Lost;2005:Expired;2006:Not Active Yet",
+            Assert.Equal("2001:Stolen;2003:Disabled;2004:Lost;2005:Expired;2006:Not Active Yet",
                          host.Text("SELECT CONCAT(external_id, ':', invalid) FROM badges ORDER BY external_id"))
             Assert.Equal("2099-01-01 00:00:00/2099-12-31 00:00:00",
                          host.Value("SELECT CONCAT(activation_date, '/', expiration_date) FROM badges WHERE external_id = '2006'"))
@@ -53,7 +56,7 @@ Public Class SyncRuleTests
             ' The connection drops as the zones are read: the server answers with a fault.
             Dim dm = host.Start()
             AddHandler dm.LoggedEvent, Sub(s, sMessage, t)
-                                           If sMessage = "Starting zones Sync" Then ClientServerConnection.Instance.ChangeUriAndConnect(New Uri("net.tcp://nosuchserver.invalid:1/"))
+                                           If sMessage = "Starting zones Sync" Then PluginHost.Disconnect()
                                        End Sub
             Assert.False(dm.UpdatePartialTables(dm))
             Assert.Equal("", host.Text("SELECT external_id FROM zones WHERE deleted_at IS NOT NULL"))
@@ -70,6 +73,10 @@ Public Class SyncRuleTests
         Using host As New PluginHost()
             Assert.True(host.Start("ignore_disabled_personnel", "True").UpdateTables(host.dm))
             Assert.Equal("1001;1002;1004", host.Text("SELECT external_id FROM users ORDER BY external_id"))
+            ' The one page holds every enabled person, so those no longer on the server are deleted.
+            host.EditStore(Sub(ds) Drop(ds, "Personnel", 1004))
+            Assert.True(host.dm.UpdateTables(host.dm))
+            Assert.Equal("1004", host.Text("SELECT external_id FROM users WHERE deleted_at IS NOT NULL"))
         End Using
     End Sub
 
@@ -103,6 +110,13 @@ Public Class SyncRuleTests
             Dim sSQL As String = "SELECT CONCAT(external_id, ':', is_visitor, is_host, ':', host_id) FROM users ORDER BY external_id"
             Assert.True(host.Start("map_visitor_fields", "True").UpdateTables(host.dm))
             Assert.Equal("1001:01:-1;1002:00:-1;1003:00:-1;1004:10:-1", host.Text(sSQL))
+            ' A change the server raises comes with no visitor list; a person without a personnel type is still stored.
+            host.Watch()
+            Dim vera As Personnel = ClientServerConnection.Instance.FindObject(GetType(Personnel), "ObjectID=?", 1004)
+            vera.SetProperty("PersonnelTypeID", DBNull.Value)
+            vera.SetProperty("FirstName", "Veronica")
+            ClientServerConnection.Instance.PersistObject(vera)
+            Assert.Equal("Veronica", host.Value("SELECT first_name FROM users WHERE external_id = '1004'"))
             Assert.True(host.Start("map_visitor_fields", "False").UpdateTables(host.dm))
             Assert.Equal("1001:00:-1;1002:00:-1;1003:00:-1;1004:00:-1", host.Text(sSQL))
         End Using

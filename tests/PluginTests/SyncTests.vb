@@ -51,6 +51,8 @@ Public Class SyncTests
     <Fact>
     Public Sub UpdatePartialTablesStoresZonesReadersDoorsTimezonesAndClearanceLinks()
         Using host As New PluginHost()
+            ' Link type 3: the Office is the Office Door's second zone only.
+            host.EditStore(Sub(ds) ds.Tables("DoorAreaLink").Select("ObjectID = 8003")(0)("LinkType") = 3)
             Dim dm = host.Start()
             Assert.True(dm.UpdatePartialTables(dm))
             Assert.Equal("3001,Lobby;3002,Office", host.Text("SELECT external_id, name FROM zones ORDER BY 1"))
@@ -98,6 +100,22 @@ Public Class SyncTests
                         "companies", "SELECT external_id, name FROM import_src")
             Assert.True(host.dm.UpdatePartialTables(host.dm))
             Assert.Equal("C9,Contractor", host.Text("SELECT external_id, name FROM companies"))
+            ' The connection drops as the zones are read: the import still runs, and the sync still fails.
+            AddHandler host.dm.LoggedEvent, Sub(s, sMessage, t)
+                                                If sMessage = "Starting zones Sync" Then PluginHost.Disconnect()
+                                            End Sub
+            Assert.False(host.dm.UpdatePartialTables(host.dm))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PartialImportOfFingerprintsTakesNewerCardsAndUpdates()
+        Using host As New PluginHost()
+            StartWithImport(host, "CREATE TABLE fp_src (cardId INT, lastUpdate DATETIME); INSERT INTO fingerprints (external_id, created_at) VALUES ('5', '2026-01-10 10:00:30');" &
+                        "INSERT INTO fp_src VALUES (6, '2026-01-01 00:00:00'), (3, '2026-01-10 10:00:10'), (4, '2026-01-13 09:00:00');",
+                        "fingerprints", "SELECT cardId AS external_id, lastUpdate AS created_at FROM fp_src")
+            Assert.True(host.dm.UpdatePartialTables(host.dm))
+            Assert.Equal("4;5;6", host.Text("SELECT external_id FROM fingerprints ORDER BY 1"))
         End Using
     End Sub
 End Class
