@@ -48,7 +48,7 @@ Public Class ActivityTests
             host.Settings.Remove("last_activity_sync")
             dm = host.Start("pull_data_manager_activities", "False")
             Assert.True(dm.UpdateActivities(dm))
-            Assert.Equal($"2|{t1}", String.Join("|", host.Lines("SELECT current_zone_id, current_zone_timestamp FROM users WHERE external_id = 'X1002'")))
+            Assert.Equal({$"2|{t1}"}, host.Lines("SELECT current_zone_id, current_zone_timestamp FROM users WHERE external_id = 'X1002'"))
             ' The journal event the server raises for a scan.
             dm = host.Start("pull_data_manager_activities", "True", "subscribe_journal", "True")
             host.Watch()
