@@ -29,7 +29,7 @@ Public Class PluginHost
         Using c As New MySqlConnection(b.ConnectionString)
             c.Open()
             Using cmd As New MySqlCommand($"DROP DATABASE IF EXISTS `{sDatabase}`; CREATE DATABASE `{sDatabase}`; USE `{sDatabase}`;" &
-                                          File.ReadAllText(Path.Combine(RepoDir, "002_XPressEntry", "src", "schema.sql")), c)
+                                          File.ReadAllText(Path.Combine(RepoDir, "XPressEntry", "schema.sql")), c)
                 cmd.ExecuteNonQuery()
             End Using
         End Using
