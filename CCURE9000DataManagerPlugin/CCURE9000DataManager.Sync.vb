@@ -164,14 +164,14 @@ Partial Public Class CCURE9000DataManager
 
             'As a fail safe for BC-2920, have to disable badges in his list. Need to add the disabled badges back in here, this is rare so should not be a performance issue
             Dim tblUsersByExternalID As New Hashtable
-            RaiseLoggedEvent(sender, "Badge User Lookup Processing", CType(16, Logging.LOG_TYPE))
+            RaiseLoggedEvent(sender, "Badge User Lookup Processing", Logging.LOG_TYPE.TRACE)
             ' If two users share an external_id, the later one in lstUsers wins the lookup.
             For Each user As UserData In lstUsers
                 tblUsersByExternalID(user.external_id) = user
             Next
-            RaiseLoggedEvent(sender, "Badge User Lookup Finished", CType(16, Logging.LOG_TYPE))
+            RaiseLoggedEvent(sender, "Badge User Lookup Finished", Logging.LOG_TYPE.TRACE)
 
-            RaiseLoggedEvent(sender, "Checking For User Disabled Badges", CType(16, Logging.LOG_TYPE))
+            RaiseLoggedEvent(sender, "Checking For User Disabled Badges", Logging.LOG_TYPE.TRACE)
             For Each badge As BadgeData In lstBadges
                 Try
                     ' Hashtable.Item returns Nothing for a missing key. A badge whose
@@ -198,13 +198,13 @@ Partial Public Class CCURE9000DataManager
                     RaiseLoggedEvent(sender, String.Concat("Error Checking for User Disabled Badges. Badge External_Data ID: ", badge.external_data), Logging.LOG_TYPE.ERR)
                 End Try
             Next
-            RaiseLoggedEvent(sender, "Finish For User Disabled Badges", CType(16, Logging.LOG_TYPE))
+            RaiseLoggedEvent(sender, "Finish For User Disabled Badges", Logging.LOG_TYPE.TRACE)
 
             'If we had some invalid badges, lets update them here
             If lstBadges.Count > 0 Then
-                RaiseLoggedEvent(sender, "Starting Badges Updated", CType(16, Logging.LOG_TYPE))
+                RaiseLoggedEvent(sender, "Starting Badges Updated", Logging.LOG_TYPE.TRACE)
                 RaiseBadgesUpdated(sender, lstBadges)
-                RaiseLoggedEvent(sender, "Finished Badges Updated", CType(16, Logging.LOG_TYPE))
+                RaiseLoggedEvent(sender, "Finished Badges Updated", Logging.LOG_TYPE.TRACE)
             End If
 
             Dim lstGroups As List(Of BaseData) = Nothing
