@@ -24,12 +24,9 @@ Partial Public Class CCURE9000DataManager
     ''' SoftwareEventHandler. The base class sets up its own watching first.
     ''' </summary>
     Public Overrides Sub StartWatchingTables()
-        ' Used as the sender for every log message in this method.
-        Dim o As Object = Me
-
         MyBase.StartWatchingTables()
 
-        Me.RaiseLoggedEvent(o, "Adding handlers for PersonnelClearancePair", LOG_TYPE.INFORMATION_MESSAGE)
+        Me.RaiseLoggedEvent(Me, "Adding handlers for PersonnelClearancePair", LOG_TYPE.INFORMATION_MESSAGE)
         ' Each type has its own Try, so if one type fails to register, the error is logged and the
         ' later types are still registered. OperationCanceledException is rethrown so a cancel
         ' stops the whole setup.
@@ -42,11 +39,11 @@ Partial Public Class CCURE9000DataManager
         Catch ex As OperationCanceledException
             Throw
         Catch ex As Exception
-            Me.RaiseLoggedEvent(o, "Error Adding handlers for PersonnelClearancePair" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
+            Me.RaiseLoggedEvent(Me, "Error Adding handlers for PersonnelClearancePair" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
         End Try
 
         'Show message
-        Me.RaiseLoggedEvent(o, "Adding handlers for Personnel", LOG_TYPE.INFORMATION_MESSAGE)
+        Me.RaiseLoggedEvent(Me, "Adding handlers for Personnel", LOG_TYPE.INFORMATION_MESSAGE)
         Try
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectChangedEventArgs), New String() {GetType(Personnel).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectCreatedEventArgs), New String() {GetType(Personnel).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
@@ -54,11 +51,11 @@ Partial Public Class CCURE9000DataManager
         Catch ex As OperationCanceledException
             Throw
         Catch ex As Exception
-            Me.RaiseLoggedEvent(o, "Error Adding handlers for Personnel" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
+            Me.RaiseLoggedEvent(Me, "Error Adding handlers for Personnel" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
         End Try
 
         'Show message
-        Me.RaiseLoggedEvent(o, "Adding handlers Personnel Images", LOG_TYPE.INFORMATION_MESSAGE)
+        Me.RaiseLoggedEvent(Me, "Adding handlers Personnel Images", LOG_TYPE.INFORMATION_MESSAGE)
         Try
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectChangedEventArgs), New String() {GetType(Images).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectCreatedEventArgs), New String() {GetType(Images).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
@@ -66,11 +63,11 @@ Partial Public Class CCURE9000DataManager
         Catch ex As OperationCanceledException
             Throw
         Catch ex As Exception
-            Me.RaiseLoggedEvent(o, "Error Adding handlers for Images" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
+            Me.RaiseLoggedEvent(Me, "Error Adding handlers for Images" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
         End Try
 
         'Show message
-        Me.RaiseLoggedEvent(o, "Adding handlers for PersonnelBadgeData", LOG_TYPE.INFORMATION_MESSAGE)
+        Me.RaiseLoggedEvent(Me, "Adding handlers for PersonnelBadgeData", LOG_TYPE.INFORMATION_MESSAGE)
         Try
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectChangedEventArgs), New String() {GetType(PersonnelBadgeData).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectCreatedEventArgs), New String() {GetType(PersonnelBadgeData).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
@@ -78,11 +75,11 @@ Partial Public Class CCURE9000DataManager
         Catch ex As OperationCanceledException
             Throw
         Catch ex As Exception
-            Me.RaiseLoggedEvent(o, "Error Adding handlers for PersonnelBadgeData" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
+            Me.RaiseLoggedEvent(Me, "Error Adding handlers for PersonnelBadgeData" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
         End Try
 
         'Show message
-        Me.RaiseLoggedEvent(o, "Adding handlers for Area", LOG_TYPE.INFORMATION_MESSAGE)
+        Me.RaiseLoggedEvent(Me, "Adding handlers for Area", LOG_TYPE.INFORMATION_MESSAGE)
         Try
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectChangedEventArgs), New String() {GetType(Area).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectCreatedEventArgs), New String() {GetType(Area).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
@@ -90,11 +87,11 @@ Partial Public Class CCURE9000DataManager
         Catch ex As OperationCanceledException
             Throw
         Catch ex As Exception
-            Me.RaiseLoggedEvent(o, "Error Adding handlers for Area" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
+            Me.RaiseLoggedEvent(Me, "Error Adding handlers for Area" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
         End Try
 
         'Show message
-        Me.RaiseLoggedEvent(o, "Adding handlers for Credential", LOG_TYPE.INFORMATION_MESSAGE)
+        Me.RaiseLoggedEvent(Me, "Adding handlers for Credential", LOG_TYPE.INFORMATION_MESSAGE)
         Try
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectChangedEventArgs), New String() {GetType(Credential).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectCreatedEventArgs), New String() {GetType(Credential).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
@@ -102,11 +99,11 @@ Partial Public Class CCURE9000DataManager
         Catch ex As OperationCanceledException
             Throw
         Catch ex As Exception
-            Me.RaiseLoggedEvent(o, "Error Adding handlers for Credential" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
+            Me.RaiseLoggedEvent(Me, "Error Adding handlers for Credential" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
         End Try
 
         'Show message
-        Me.RaiseLoggedEvent(o, "Adding handlers for Clearance", LOG_TYPE.INFORMATION_MESSAGE)
+        Me.RaiseLoggedEvent(Me, "Adding handlers for Clearance", LOG_TYPE.INFORMATION_MESSAGE)
         Try
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectChangedEventArgs), New String() {GetType(Clearance).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectCreatedEventArgs), New String() {GetType(Clearance).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
@@ -114,14 +111,14 @@ Partial Public Class CCURE9000DataManager
         Catch ex As OperationCanceledException
             Throw
         Catch ex As Exception
-            Me.RaiseLoggedEvent(o, "Error Adding handlers for Clearance" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
+            Me.RaiseLoggedEvent(Me, "Error Adding handlers for Clearance" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
         End Try
 
         ' PersonnelType is watched only when company values come from personnel type. Otherwise
         ' its changes are never received.
         If m_bUsePersonnelTypeForCompany Then
             'Show message
-            Me.RaiseLoggedEvent(o, "Adding handlers for PersonnelType", LOG_TYPE.INFORMATION_MESSAGE)
+            Me.RaiseLoggedEvent(Me, "Adding handlers for PersonnelType", LOG_TYPE.INFORMATION_MESSAGE)
             Try
                 ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectChangedEventArgs), New String() {GetType(PersonnelType).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
                 ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectCreatedEventArgs), New String() {GetType(PersonnelType).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
@@ -129,12 +126,12 @@ Partial Public Class CCURE9000DataManager
             Catch ex As OperationCanceledException
                 Throw
             Catch ex As Exception
-                Me.RaiseLoggedEvent(o, "Error Adding handlers for PersonnelType" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
+                Me.RaiseLoggedEvent(Me, "Error Adding handlers for PersonnelType" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
             End Try
         End If
 
         'Show message
-        Me.RaiseLoggedEvent(o, "Adding handlers for TimeInterval", LOG_TYPE.INFORMATION_MESSAGE)
+        Me.RaiseLoggedEvent(Me, "Adding handlers for TimeInterval", LOG_TYPE.INFORMATION_MESSAGE)
         Try
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectChangedEventArgs), New String() {GetType(TimeInterval).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
             ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(ObjectCreatedEventArgs), New String() {GetType(TimeInterval).FullName}, New EventHandler(AddressOf SoftwareEventHandler), NotificationReturn.Queue)
@@ -142,26 +139,26 @@ Partial Public Class CCURE9000DataManager
         Catch ex As OperationCanceledException
             Throw
         Catch ex As Exception
-            Me.RaiseLoggedEvent(o, "Error Adding handlers for TimeInterval" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
+            Me.RaiseLoggedEvent(Me, "Error Adding handlers for TimeInterval" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
         End Try
 
         ' Journal events are subscribed only when this flag is set. They go to
         ' JournalEventHandler, not SoftwareEventHandler.
         If m_bSubscribedToJournalEvents Then
             'Show message
-            Me.RaiseLoggedEvent(o, "Adding handlers for Journal", LOG_TYPE.INFORMATION_MESSAGE)
+            Me.RaiseLoggedEvent(Me, "Adding handlers for Journal", LOG_TYPE.INFORMATION_MESSAGE)
             Try
                 ' No type-name list is passed here, unlike the object callbacks above.
                 ClientServerConnection.Instance.RegisterTypeClientCallback(GetType(MessageProxyEventArgs), Nothing, New EventHandler(AddressOf JournalEventHandler), NotificationReturn.Queue)
             Catch ex As OperationCanceledException
                 Throw
             Catch ex As Exception
-                Me.RaiseLoggedEvent(o, "Error Adding handlers for Journal" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
+                Me.RaiseLoggedEvent(Me, "Error Adding handlers for Journal" + vbCrLf + GetExceptionText(ex, 25), LOG_TYPE.ERROR_MESSAGE)
             End Try
 
         End If
 
-        Me.RaiseLoggedEvent(o, "Done Adding handlers", LOG_TYPE.INFORMATION_MESSAGE)
+        Me.RaiseLoggedEvent(Me, "Done Adding handlers", LOG_TYPE.INFORMATION_MESSAGE)
     End Sub
 
 
@@ -181,10 +178,10 @@ Partial Public Class CCURE9000DataManager
                     sb.AppendLine(key + ": NULL")
                 ElseIf dso.Item(key) Is DBNull.Value Then
                     sb.AppendLine(key + ": DBNULL")
-                ElseIf CObj(dso.Item(key)).GetType Is GetType(Byte()) Then
+                ElseIf dso.Item(key).GetType Is GetType(Byte()) Then
                     sb.AppendLine(key & ": Byte Array of size " & dso.Item(key).Length)
                 Else
-                    sb.AppendLine(key + ": " + CObj(dso.Item(key)).ToString)
+                    sb.AppendLine(key + ": " + dso.Item(key).ToString)
                 End If
             Catch ex As OperationCanceledException
                 Throw
