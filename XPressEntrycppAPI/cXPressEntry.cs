@@ -454,8 +454,6 @@ namespace XPressEntrycppAPI
 			lock (m_lockHandhelds)
 			lock (m_lockConnectedReaders)
 			{
-				int ret = 0;
-
 				cXPressEntryAPIServiceInterface api = cXPressEntry.GetApi();
 				if (doors != null)
 				{
@@ -538,22 +536,22 @@ namespace XPressEntrycppAPI
 					return -1;
 				}
 
-				return ret;
+				return 0;
 			}
 		}
 
 
-		public void cppReaderStreamConnected(object sender, ReaderData name)
+		public void cppReaderStreamConnected(object sender, ReaderData rdr)
 		{
-			this.cppReaderStreamConnected(name);
+			this.cppReaderStreamConnected(rdr);
 		}
 		
-		public void cppReaderStreamConnected(ReaderData name)
+		public void cppReaderStreamConnected(ReaderData rdr)
 		{
 			try
 			{
-				LogErrorToFile("cppReaderStreamConnected:" + name.name);
-				System.Diagnostics.Debug.WriteLine("cppReaderStreamConnected:" + name.name);
+				LogErrorToFile("cppReaderStreamConnected:" + rdr.name);
+				System.Diagnostics.Debug.WriteLine("cppReaderStreamConnected:" + rdr.name);
 
 				
 				// Before the first reload the connection is not cached, but the online marking
@@ -561,10 +559,10 @@ namespace XPressEntrycppAPI
 				lock (m_lockConnectedReaders)
 				if (connectedReaders != null)
 				{
-					connectedReaders.Add(name);
+					connectedReaders.Add(rdr);
 				}
 				
-				XPECPPAPI_localReaderStreamConnected(name.guid);
+				XPECPPAPI_localReaderStreamConnected(rdr.guid);
 			}
 			catch (Exception e)
 			{
@@ -574,26 +572,26 @@ namespace XPressEntrycppAPI
 			
 		}
 
-		public void cppReaderStreamDisconnected(object sender, ReaderData name)
+		public void cppReaderStreamDisconnected(object sender, ReaderData rdr)
 		{
-			this.cppReaderStreamDisconnected(name);
+			this.cppReaderStreamDisconnected(rdr);
 		}
 		
-		public void cppReaderStreamDisconnected(ReaderData name)
+		public void cppReaderStreamDisconnected(ReaderData rdr)
 		{
 			try
 			{
 
-				System.Diagnostics.Debug.WriteLine("cppReaderStreamDisconnected:" + name.name);
+				System.Diagnostics.Debug.WriteLine("cppReaderStreamDisconnected:" + rdr.name);
 				// The reader is marked offline before it is removed. A reader that is not in
 				// connectedReaders is skipped without error.
-				XPECPPAPI_localReaderStreamDisconnected(name.guid);
+				XPECPPAPI_localReaderStreamDisconnected(rdr.guid);
 				int rdrIndex = -1;
 				lock (m_lockConnectedReaders)
 				{
 					for (int x = 0; x < connectedReaders.Count; x++)
 					{
-						if (connectedReaders[x].id == name.id)
+						if (connectedReaders[x].id == rdr.id)
 						{
 							rdrIndex = x;
 							break;
