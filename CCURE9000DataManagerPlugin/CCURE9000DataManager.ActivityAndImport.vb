@@ -189,10 +189,10 @@ Partial Public Class CCURE9000DataManager
             j.PartitionIDRule = JournalPartitionRule.ServerPartition
             ' This holds the scan time converted to local time, and that same value is sent as
             ' both MessageUTC and ServerUTC.
-            Dim dtUTC As DateTime = obj.timestamp.ToLocalTime
-            dtUTC = DateTime.SpecifyKind(dtUTC, DateTimeKind.Unspecified)
-            j.MessageUTC = dtUTC
-            j.ServerUTC = dtUTC
+            Dim dtLocal As DateTime = obj.timestamp.ToLocalTime
+            dtLocal = DateTime.SpecifyKind(dtLocal, DateTimeKind.Unspecified)
+            j.MessageUTC = dtLocal
+            j.ServerUTC = dtLocal
             ' The offset is in minutes and keeps its sign. For example, UTC-5 gives -300 and
             ' UTC+5 gives 300.
             j.MessageLocaleOffset = TimeZoneInfo.Local.GetUtcOffset(DateTime.Now).TotalMinutes

@@ -191,13 +191,13 @@ Partial Public Class CCURE9000DataManager
             RaiseLoggedEvent(sender, "Starting " & sXPETableName & " Sync", LOG_TYPE.DEBUG)
 
             Dim objSourceCollection As IDataServiceCollection = Nothing
-            Dim objActivation As Object = ClientServerConnection.Instance.FindCollection(tCCURE9000Type, sWhere, aArgs)
-            If objActivation IsNot Nothing Then
-                If TypeOf objActivation Is DataServiceCollection Then
-                    objSourceCollection = CType(objActivation, IDataServiceCollection)
-                ElseIf TypeOf objActivation Is ServerResult Then
+            Dim objResult As Object = ClientServerConnection.Instance.FindCollection(tCCURE9000Type, sWhere, aArgs)
+            If objResult IsNot Nothing Then
+                If TypeOf objResult Is DataServiceCollection Then
+                    objSourceCollection = CType(objResult, IDataServiceCollection)
+                ElseIf TypeOf objResult Is ServerResult Then
                     bSuccess = False
-                    RaiseLoggedEvent(sender, objActivation.Fault.Message, LOG_TYPE.ERROR)
+                    RaiseLoggedEvent(sender, objResult.Fault.Message, LOG_TYPE.ERROR)
                 End If
                 If bSuccess Then
                     ' A result that is neither a collection nor a ServerResult leaves
@@ -331,27 +331,27 @@ Partial Public Class CCURE9000DataManager
 
         Try
             Dim objSourceCollection As IDataServiceCollection = Nothing
-            Dim objActivation As Object = Nothing
+            Dim objResult As Object = Nothing
 
             If Not String.IsNullOrEmpty(m_sDoorFilter) Then
                 ' Single quotes are doubled before the filter goes into the query. For
                 ' example, O'Brien becomes name Like '%O''Brien%', which matches any door name
                 ' containing the filter text.
                 Dim sWhere As String = $"name Like '%{m_sDoorFilter.Replace("'", "''")}%'"
-                objActivation = ClientServerConnection.Instance.FindCollection(GetType(Door), sWhere)
+                objResult = ClientServerConnection.Instance.FindCollection(GetType(Door), sWhere)
             Else
-                objActivation = ClientServerConnection.Instance.FindCollection(GetType(Door), Nothing)
+                objResult = ClientServerConnection.Instance.FindCollection(GetType(Door), Nothing)
             End If
 
             ' The full server fault is logged, including the operation result, exception,
             ' inner exception, fault code, resource id and resource names, and the sync is
             ' marked failed.
-            If TypeOf objActivation Is ServerResult Then
+            If TypeOf objResult Is ServerResult Then
 
                 Dim ocp As String = ""
                 Dim Exception As String = ""
                 Dim Fault As String = ""
-                Dim NetServerResult = CType(objActivation, ServerResult)
+                Dim NetServerResult = CType(objResult, ServerResult)
                 If NetServerResult.OperationResult IsNot Nothing Then
                     ocp = NetServerResult.OperationResult.ToString()
                 End If
@@ -379,8 +379,8 @@ Partial Public Class CCURE9000DataManager
                 RaiseLoggedEvent(sender, $"Door data returned Server Result. {vbCrLf}{ocp}{vbCrLf}{Exception}{vbCrLf}{Fault}", LOG_TYPE.ERROR)
                 bSuccess = False
             Else
-                ' If objActivation is Nothing, this yields Nothing, and the sync fails below.
-                objSourceCollection = CType(objActivation, IDataServiceCollection)
+                ' If objResult is Nothing, this yields Nothing, and the sync fails below.
+                objSourceCollection = CType(objResult, IDataServiceCollection)
             End If
 
             If objSourceCollection IsNot Nothing Then

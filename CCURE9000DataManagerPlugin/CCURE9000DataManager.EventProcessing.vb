@@ -24,7 +24,7 @@ Partial Public Class CCURE9000DataManager
     ''' </summary>
     Protected Overloads Overrides Function PostProcessMessageQueueEvents(ByRef lstData As List(Of BaseData)) As Boolean
         Dim sender As Object = Me
-        Dim dicUserDisabled As New Hashtable()
+        Dim dicUserActive As New Hashtable()
         Dim dicUsers As New Hashtable()
 
 
@@ -34,7 +34,7 @@ Partial Public Class CCURE9000DataManager
             If TypeOf obj Is UserData Then
                 ' Holds the queued active flag per external_id, where True means active. If a user
                 ' is queued twice, the later entry wins.
-                dicUserDisabled(obj.external_id) = CType(obj, UserData).active
+                dicUserActive(obj.external_id) = CType(obj, UserData).active
                 dicUsers(obj.external_id) = obj
                 ' Builds a quoted SQL IN list with single quotes doubled. A Nothing external_id
                 ' becomes ''.
@@ -60,11 +60,11 @@ Partial Public Class CCURE9000DataManager
                                             where users.external_id IN ({sExtIDsOnQueue})", Nothing, Nothing, sErr)
             For Each row As DataRow In dr
                 Dim sUserExtID As String = NullToString(row("users_external_id"), "")
-                If dicUserDisabled.ContainsKey(sUserExtID) Then
+                If dicUserActive.ContainsKey(sUserExtID) Then
                     ' Only users whose stored active flag differs from the queued one are
                     ' collected.
-                    If NullToBoolean(row("active")) <> dicUserDisabled(sUserExtID) Then
-                        If CBool(dicUserDisabled(sUserExtID)) = True Then
+                    If NullToBoolean(row("active")) <> dicUserActive(sUserExtID) Then
+                        If CBool(dicUserActive(sUserExtID)) = True Then
                             If Not lstUsersWhichMadeActive.Contains(sUserExtID) Then
                                 lstUsersWhichMadeActive.Add(sUserExtID)
                             End If
@@ -135,10 +135,10 @@ Partial Public Class CCURE9000DataManager
                         CType(dicUsers(sUserExtID), UserData).lstDependencies.Add(New BaseDataDependency("user_id", objBase, ""))
                     End If
                 End If
-                If Not String.IsNullOrEmpty(objBase.external_data) AndAlso dicUserDisabled.ContainsKey(objBase.external_data) Then
+                If Not String.IsNullOrEmpty(objBase.external_data) AndAlso dicUserActive.ContainsKey(objBase.external_data) Then
                     ' A badge arriving in the same batch as its now-inactive user would otherwise
                     ' be saved as valid and undo the disable above.
-                    If String.IsNullOrEmpty(CType(objBase, BadgeData).invalid) AndAlso dicUserDisabled(objBase.external_data) = False Then
+                    If String.IsNullOrEmpty(CType(objBase, BadgeData).invalid) AndAlso dicUserActive(objBase.external_data) = False Then
                         'A badge of a disabled user was marked as valid, so mark it disabled again
                         CType(objBase, BadgeData).invalid = "User Disabled"
                     End If

@@ -78,10 +78,10 @@ Partial Public Class CCURE9000DataManager
         Dim activityData = New BadgeActivityData()
         Dim doors As DataRowCollection
         Dim door As DataRow
-        Dim tz1ID, tz2ID As Integer
-        Dim dr = ""
+        Dim zone1ID, zone2ID As Integer
+        Dim sDirection = ""
 
-        GetJournalDirection(j, dr)
+        GetJournalDirection(j, sDirection)
 
         ' This leaves times in local and must be converted in system tz 
         activityData.timestamp = CDate(j("MessageUTC"))
@@ -93,11 +93,10 @@ Partial Public Class CCURE9000DataManager
         activityData.entry_granted = IIf(NullToString(j("LogType"), "") = "Card Admitted", True, False)
         activityData.notes = NullToString(j("LogType"), "")
         activityData.user_name = NullToString(j("PrimaryObjectName"), "")
-        Dim intId As Integer = -1
         Dim primaryObjId As String = j("PrimaryObjectIdentity").ToString
         ' Badge activity matches users on external_data (the bare GUID), while group membership
         ' matches on external_id; -1 means no user.
-        activityData.user_id = g_dbConn.GetIDFromField(primaryObjId, "users", "external_data", intId, True, conn, trans)
+        activityData.user_id = g_dbConn.GetIDFromField(primaryObjId, "users", "external_data", -1, True, conn, trans)
         activityData.external_data = GetExternalIDPrefix & j("PrimaryObjectIdentity").ToString
         activityData.full_text = j("XmlMessage") 'Activity message in XML.
 
@@ -127,28 +126,28 @@ Partial Public Class CCURE9000DataManager
             If doors.Count = 1 Then
                 door = doors.Item(0)
                 activityData.door_id = NullToInt(door("id"), -1)
-                tz1ID = NullToInt(door("zone_1_id"), -1)
-                tz2ID = NullToInt(door("zone_2_id"), -1)
+                zone1ID = NullToInt(door("zone_1_id"), -1)
+                zone2ID = NullToInt(door("zone_2_id"), -1)
 
                 ' Must have at least 1 zones linked to it.
-                If tz1ID = -1 And tz2ID = -1 Then
+                If zone1ID = -1 And zone2ID = -1 Then
                     Return Nothing
                 End If
 
                 ' Assign zones to correct direction.
                 If activityData.door_id > 0 Then
-                    If String.IsNullOrEmpty(dr) Then
+                    If String.IsNullOrEmpty(sDirection) Then
                         ' The activity is still returned, with door_id set but no zones.
                         RaiseLoggedEvent(sender, "No direction associated with journal entry, so cannot properly map zone.", LOG_TYPE.Info)
-                    ElseIf dr = "OutDirection" Then
+                    ElseIf sDirection = "OutDirection" Then
                         'UGNHW-278 starts
-                        activityData.zone_end_id = tz1ID
-                        activityData.zone_start_id = tz2ID
+                        activityData.zone_end_id = zone1ID
+                        activityData.zone_start_id = zone2ID
                         'UGNHW-278 ends
                     Else
                         'UGNHW-278 starts
-                        activityData.zone_start_id = tz1ID
-                        activityData.zone_end_id = tz2ID
+                        activityData.zone_start_id = zone1ID
+                        activityData.zone_end_id = zone2ID
                         'UGNHW-278 ends
                     End If
                 End If

@@ -21,8 +21,6 @@ Partial Public Class CCURE9000DataManager
     Inherits SQLImportDataManager
 
 
-    Private m_sPelvevelFieldToMap As String
-
     Private Function MapUserData(ByVal sender As Object, ByVal p As Object,
                                  ByRef lstUDFBadges As List(Of BaseData),
                                  ByRef lstUDFBadgesRemoved As List(Of BaseData),
@@ -230,7 +228,7 @@ Partial Public Class CCURE9000DataManager
             Dim journalTimestamp As DateTime = mpeArgs.MessageTime
             Dim userGUID As String = ccureUserObject.Item("GUID").ToString
             Dim doorGUID As String = door("GUID").ToString
-            Dim zoneExtId As Integer = -1
+            Dim zoneId As Integer = -1
 
             If String.IsNullOrEmpty(userGUID) Then
                 RaiseLoggedEvent(sender, "No person found for journal entry at timestamp: " & journalTimestamp.ToString(), LOG_TYPE.WRN)
@@ -267,22 +265,22 @@ Partial Public Class CCURE9000DataManager
             ' Determine the zone based on direction
             If mpeArgs.messages.Contains("InDirection") Or mpeArgs.messages.Contains("OutDirection") Then
                 If mpeArgs.messages.Contains("OutDirection") Then
-                    zoneExtId = zone1Id
+                    zoneId = zone1Id
                 Else
-                    zoneExtId = zone2Id
+                    zoneId = zone2Id
                 End If
             Else
                 RaiseLoggedEvent(sender, "No direction associated with journal entry, so cannot properly map zone.", LOG_TYPE.WRN)
             End If
 
-            If zoneExtId = -1 Then
+            If zoneId = -1 Then
                 RaiseLoggedEvent(sender, "No zone found for journal entry with door ID: " & doorId & " at timestamp: " & journalTimestamp.ToString(), LOG_TYPE.WRN)
                 Return Nothing
             End If
 
             ' The user is found by matching users.external_data to the GUID.
             user_last_zone.external_id = g_dbConn.GetFieldFromField(userGUID, "users", "external_id", "", conn, trans, "external_data", "")
-            user_last_zone.current_zone_id = zoneExtId
+            user_last_zone.current_zone_id = zoneId
             user_last_zone.current_zone_timestamp = journalTimestamp
             ' Kind is dropped so the value is kept as the clock time of the message.
             user_last_zone.current_zone_timestamp = DateTime.SpecifyKind(user_last_zone.current_zone_timestamp.Value, DateTimeKind.Unspecified)

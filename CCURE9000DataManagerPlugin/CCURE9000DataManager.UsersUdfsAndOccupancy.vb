@@ -32,26 +32,26 @@ Partial Public Class CCURE9000DataManager
     ''' </summary>
     Private Function UpdateGroupsUsersPagination(ByVal sender As Object, lsGroups As List(Of Ralvaria.Models.BaseData)) As Boolean
 
-        Dim m_bRetVal As Boolean = True
-        Dim deletedUsers As New List(Of Ralvaria.Models.BaseData)
+        Dim bRetVal As Boolean = True
+        Dim lsAllGroupsUsers As New List(Of Ralvaria.Models.BaseData)
 
         For Each grp As Ralvaria.Models.BaseData In lsGroups
             Dim sWhere As String = "(ClearanceID = " & grp.external_id & " )"
-            Dim lsDeletedRecords As New List(Of Ralvaria.Models.BaseData)
+            Dim lsGroupsUsers As New List(Of Ralvaria.Models.BaseData)
 
             RaiseLoggedEvent(sender, "Updating groups users Groups ID: " & grp.external_id, LOG_TYPE.DISK_AND_EVENT_LOG_VERBOSE)
-            m_bRetVal = UpdateGenericCCURETable(sender, GetType(PersonnelClearancePair),
+            bRetVal = UpdateGenericCCURETable(sender, GetType(PersonnelClearancePair),
                                    "groups_users",
                                    Nothing,
                                    AddressOf MapGroupsUsersData,
                                    Nothing, Nothing, Nothing, sWhere,
-                                   Nothing, Nothing, Nothing, lsDeletedRecords)
+                                   Nothing, Nothing, Nothing, lsGroupsUsers)
 
-            deletedUsers.AddRange(lsDeletedRecords)
-            RaiseLoggedEvent(sender, "Added groups readers Users ID: " & grp.external_id & " Size:" & lsDeletedRecords.Count, LOG_TYPE.DISK_AND_EVENT_LOG_VERBOSE)
+            lsAllGroupsUsers.AddRange(lsGroupsUsers)
+            RaiseLoggedEvent(sender, "Added groups readers Users ID: " & grp.external_id & " Size:" & lsGroupsUsers.Count, LOG_TYPE.DISK_AND_EVENT_LOG_VERBOSE)
             ' The first failing group stops the loop, and nothing is raised for the groups read
             ' before it.
-            If Not m_bRetVal Then Exit For
+            If Not bRetVal Then Exit For
         Next
 
         RaiseLoggedEvent(sender, "Groups Users Query Complete", LOG_TYPE.DISK_AND_EVENT_LOG_VERBOSE)
@@ -60,16 +60,16 @@ Partial Public Class CCURE9000DataManager
         ' set covers all groups. Each per-group list holds the pairs read from the server.
         ' Combined, they are what GetDeletedRecords compares against and what is raised as
         ' updated.
-        If m_bRetVal Then
-            Dim lsDeletedRecords As List(Of Ralvaria.Models.BaseData) = GetDeletedRecords(sender, "groups_users", deletedUsers, True, Nothing)
+        If bRetVal Then
+            Dim lsDeletedRecords As List(Of Ralvaria.Models.BaseData) = GetDeletedRecords(sender, "groups_users", lsAllGroupsUsers, True, Nothing)
             If lsDeletedRecords.Count > 0 Then RaiseGroupsUsersRemoved(sender, lsDeletedRecords)
 
-            If deletedUsers.Count > 0 Then
-                RaiseGroupsUsersUpdated(sender, deletedUsers)
+            If lsAllGroupsUsers.Count > 0 Then
+                RaiseGroupsUsersUpdated(sender, lsAllGroupsUsers)
             End If
         End If
 
-        Return m_bRetVal
+        Return bRetVal
 
     End Function
 
@@ -79,16 +79,16 @@ Partial Public Class CCURE9000DataManager
         ' Cancellation propagates. Any other error is logged and the UDFs gathered so far are
         ' returned.
         Try
-            Dim Personnel As Object = ClientServerConnection.Instance.GetSchemaCollection("SoftwareHouse.NextGen.Common.SecurityObjects.Personnel", GetType(FieldDescriptor).FullName, System.Globalization.CultureInfo.CurrentCulture.Name)
+            Dim oSchema As Object = ClientServerConnection.Instance.GetSchemaCollection("SoftwareHouse.NextGen.Common.SecurityObjects.Personnel", GetType(FieldDescriptor).FullName, System.Globalization.CultureInfo.CurrentCulture.Name)
 
             Dim colFields As ObservableDSOCollection = Nothing
-            If (Personnel IsNot Nothing) Then
+            If (oSchema IsNot Nothing) Then
                 ' The schema call returns either the field collection or a ServerResult carrying a
                 ' fault. On a fault the error is logged and an empty list is returned.
-                If (TypeOf (Personnel) Is ObservableDSOCollection) Then
-                    colFields = CType(Personnel, ObservableDSOCollection)
-                ElseIf (TypeOf (Personnel) Is SoftwareHouse.CrossFire.Common.Core.ServerResult) Then
-                    RaiseLoggedEvent(sender, CType(Personnel, SoftwareHouse.CrossFire.Common.Core.ServerResult).Fault.Message, LOG_TYPE.DISK_AND_EVENT_LOG)
+                If (TypeOf (oSchema) Is ObservableDSOCollection) Then
+                    colFields = CType(oSchema, ObservableDSOCollection)
+                ElseIf (TypeOf (oSchema) Is SoftwareHouse.CrossFire.Common.Core.ServerResult) Then
+                    RaiseLoggedEvent(sender, CType(oSchema, SoftwareHouse.CrossFire.Common.Core.ServerResult).Fault.Message, LOG_TYPE.DISK_AND_EVENT_LOG)
                 End If
             End If
             If colFields IsNot Nothing Then
@@ -160,7 +160,7 @@ Partial Public Class CCURE9000DataManager
                 ' A result that is neither a collection nor a ServerResult leaves count at 0, so
                 ' nothing is raised.
                 If TypeOf (sResult) Is DataServiceCollection Then
-                    count = CType(sResult, Object).Count
+                    count = sResult.Count
                     RaiseLoggedEvent(sender, "Occupancy Records Queried: " & CStr(count), LOG_TYPE.LOG_ONLY)
                 ElseIf TypeOf (sResult) Is SoftwareHouse.CrossFire.Common.Core.ServerResult Then
                     RaiseLoggedEvent(sender, CType(sResult, SoftwareHouse.CrossFire.Common.Core.ServerResult).Fault.Message, LOG_TYPE.DISK_AND_EVENT_LOG)
@@ -224,7 +224,7 @@ Partial Public Class CCURE9000DataManager
     ''' failure.
     ''' </summary>
     Private Function UpdateUsersAndPictures(ByVal sender As Object, ByRef lstAllUsers As List(Of Ralvaria.Models.BaseData), ByRef lstUDFBadges As List(Of Ralvaria.Models.BaseData), ByRef lstUDFBadgesRemoved As List(Of Ralvaria.Models.BaseData)) As Boolean
-        Dim sRes As Boolean = True
+        Dim bRes As Boolean = True
 
 
         ' A fresh list is made whenever the badge field is not Nothing, even when it is blank. The
@@ -239,17 +239,17 @@ Partial Public Class CCURE9000DataManager
 
         oPersonnelTypeCollection = ClientServerConnection.Instance.FindCollection(GetType(PersonnelType), "", Nothing)
 
-        ' If personnel types cannot be read, sRes is False and no personnel are fetched.
+        ' If personnel types cannot be read, bRes is False and no personnel are fetched.
         If oPersonnelTypeCollection Is Nothing Then
-            sRes = False
+            bRes = False
         ElseIf TypeOf (oPersonnelTypeCollection) Is DataServiceLayer.DataServiceCollection Then
             dsoColl = CType(oPersonnelTypeCollection, DataServiceLayer.IDataServiceCollection)
         ElseIf TypeOf (oPersonnelTypeCollection) Is SoftwareHouse.CrossFire.Common.Core.ServerResult Then
-            sRes = False
+            bRes = False
             RaiseLoggedEvent(sender, CType(oPersonnelTypeCollection, SoftwareHouse.CrossFire.Common.Core.ServerResult).Fault.Message, LOG_TYPE.DISK_AND_EVENT_LOG)
         End If
 
-        If sRes AndAlso dsoColl IsNot Nothing Then
+        If bRes AndAlso dsoColl IsNot Nothing Then
             For Each row As DataRow In dsoColl.DataTable.Rows
                 ' Personnel types that allow visitors are collected for MapUserData. A missing
                 ' ObjectID is stored as -1.
@@ -286,9 +286,9 @@ Partial Public Class CCURE9000DataManager
             Dim iTotalCount As Integer = 0
 
             If TypeOf (sResult) Is DataServiceCollection Then
-                iTotalCount = CType(sResult, Object).Count
+                iTotalCount = sResult.Count
             ElseIf TypeOf (sResult) Is SoftwareHouse.CrossFire.Common.Core.ServerResult Then
-                sRes = False
+                bRes = False
                 RaiseLoggedEvent(sender, CType(sResult, SoftwareHouse.CrossFire.Common.Core.ServerResult).Fault.Message, LOG_TYPE.DISK_AND_EVENT_LOG)
             End If
             Dim iPersonnelCount As Integer = 0
@@ -303,7 +303,7 @@ Partial Public Class CCURE9000DataManager
                 pageNumber = 1
             End If
 
-            Do While sRes AndAlso iTotalPersonnelProcessed < iTotalCount
+            Do While bRes AndAlso iTotalPersonnelProcessed < iTotalCount
 
                 If m_bIgnoreDisabledPersonnel Then
                     whereCriteria = "Disabled = 0"
@@ -333,13 +333,13 @@ Partial Public Class CCURE9000DataManager
                     Dim serverResult As SoftwareHouse.CrossFire.Common.Core.ServerResult = CType(personnelResult, SoftwareHouse.CrossFire.Common.Core.ServerResult)
 
                     RaiseLoggedEvent(sender, serverResult.Fault.Message, LOG_TYPE.DISK_AND_EVENT_LOG)
-                    sRes = False
+                    bRes = False
                 ElseIf CType(personnelResult, DataServiceLayer.IDataServiceCollection).Count = 0 Then
                     ' An empty page ends the loop without touching bContinueSync, so deletion
                     ' still runs.
                     Exit Do
                 End If
-                If sRes Then
+                If bRes Then
                     Dim pageOfPersonnel As DataServiceLayer.IDataServiceCollection = CType(personnelResult, DataServiceLayer.IDataServiceCollection)
 
                     Dim completeCollection As Boolean = dsoColl.CompleteCollection
@@ -354,8 +354,8 @@ Partial Public Class CCURE9000DataManager
                         For Each r As DataRow In pageOfPersonnel.DataTable.Rows
 
 
-                            Dim pass As Ralvaria.Models.PictureData = Nothing
-                            Dim usr As UserData = MapUserData(sender, r, lstUDFBadges, lstUDFBadgesRemoved, pass, visitors)
+                            Dim pic As Ralvaria.Models.PictureData = Nothing
+                            Dim usr As UserData = MapUserData(sender, r, lstUDFBadges, lstUDFBadgesRemoved, pic, visitors)
                             If usr IsNot Nothing Then
                                 Dim baseUsr As New Ralvaria.Models.BaseData()
                                 baseUsr.external_id = usr.external_id
@@ -363,7 +363,7 @@ Partial Public Class CCURE9000DataManager
                                 lsUpdatedUsersFull.Add(usr)
 
                                 lstAllUsers.Add(usr)
-                                If pass IsNot Nothing Then lsPictures.Add(pass)
+                                If pic IsNot Nothing Then lsPictures.Add(pic)
                             End If
                             index += 1
                             Dim pageLimit As Integer
@@ -459,7 +459,7 @@ Partial Public Class CCURE9000DataManager
                     End Try
 
                 Else
-                    sRes = False
+                    bRes = False
                     Exit Do
                 End If
                 ' Page number 0 means pagination is off and this was a single request. If it
@@ -481,19 +481,19 @@ Partial Public Class CCURE9000DataManager
             Throw ex
         Catch ex As Exception
             RaiseLoggedEvent(sender, GetExceptionText(ex, 25), LOG_TYPE.DISK_AND_EVENT_LOG)
-            sRes = False
+            bRes = False
         End Try
-        If sRes Then
+        If bRes Then
             Try
                 If lstUDFBadges.Count > 0 Then
                     RaiseLoggedEvent(sender, "UDF Badge Mapping for User IDs", LOG_TYPE.TRACE)
                     Using pDBConn As DbConnection = g_dbConn.CreateDbConnection("")
                         pDBConn.Open()
-                        For Each badges As Ralvaria.Models.BadgeData In lstUDFBadges
+                        For Each badge As Ralvaria.Models.BadgeData In lstUDFBadges
                             ' Each UDF badge gets the local user whose external_id matches its
                             ' external_data, or -1 if there is none. A failure here is only logged and
                             ' does not fail the sync.
-                            badges.user_id = g_dbConn.GetIDFromField(badges.external_data, "users", "external_id", -1, False, pDBConn, Nothing, False)
+                            badge.user_id = g_dbConn.GetIDFromField(badge.external_data, "users", "external_id", -1, False, pDBConn, Nothing, False)
                         Next
                         pDBConn.Close()
                     End Using
@@ -510,7 +510,7 @@ Partial Public Class CCURE9000DataManager
 
         ' Removal runs only when the whole run succeeded and bContinueSync is still set.
         ' lsUpdatedUsers holds only IDs and is never cleared, so it spans every page.
-        If sRes Then
+        If bRes Then
             'We will run this check when we are getting all users. 
             If bContinueSync Then
                 lsDeletedUsers = GetDeletedRecords(sender, "users", lsUpdatedUsers, True, Nothing)
@@ -518,7 +518,7 @@ Partial Public Class CCURE9000DataManager
                 If lsDeletedUsers.Count > 0 Then RaiseUsersRemoved(sender, lsDeletedUsers)
             End If
         End If
-        Return sRes
+        Return bRes
     End Function
 
     ''' <summary>

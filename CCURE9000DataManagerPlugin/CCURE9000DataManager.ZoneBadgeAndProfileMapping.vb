@@ -19,19 +19,19 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
         Dim objUserLastZone As New Ralvaria.Models.UserLastZoneData()
         Dim sDirection As String = ""
         Dim dtTS As DateTime = CType(journalObj("MessageUTC"), DateTime)
-        Dim objPerson As String = journalObj("PrimaryObjectIdentity").ToString()
-        Dim objDoor As String = journalObj("SecondaryObjectIdentity").ToString()
+        Dim sPersonGUID As String = journalObj("PrimaryObjectIdentity").ToString()
+        Dim sDoorGUID As String = journalObj("SecondaryObjectIdentity").ToString()
         Dim iZoneID As Integer = -1
 
         'Get Direction from journal
         GetJournalDirection(journalObj, sDirection)
 
         ' ToString on a DBNull gives "", so a missing identity is caught here as well.
-        If String.IsNullOrEmpty(objPerson) Then
+        If String.IsNullOrEmpty(sPersonGUID) Then
             RaiseLoggedEvent(sender, "No person found for journal entry at timestamp: " & dtTS.ToString(), LOG_TYPE.MESSAGE)
             Return Nothing
         End If
-        If String.IsNullOrEmpty(objDoor) Then
+        If String.IsNullOrEmpty(sDoorGUID) Then
             RaiseLoggedEvent(sender, "No door found for journal entry at timestamp: " & dtTS.ToString(), LOG_TYPE.MESSAGE)
             Return Nothing
         End If
@@ -39,7 +39,7 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
         Dim sErrMsg As String = ""
         ' The door is matched on its prefixed external_data. Single quotes are doubled so the
         ' identity fits inside the string literal.
-        Dim sSql As String = "SELECT id, zone_1_id, zone_2_id FROM doors WHERE external_data = '" & (GetExternalIDPrefix() & objDoor).Replace("'", "''") & "'"
+        Dim sSql As String = "SELECT id, zone_1_id, zone_2_id FROM doors WHERE external_data = '" & (GetExternalIDPrefix() & sDoorGUID).Replace("'", "''") & "'"
         Dim dataDoor As System.Data.DataRowCollection = Me.g_dbConn.GetDataRowsBySQL(sSql, conn, trans, sErrMsg)
 
         If dataDoor Is Nothing Then
@@ -50,7 +50,7 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
         ' Both zero matches and duplicate doors sharing the same external_data are rejected, so
         ' the zone is never taken from an arbitrary row.
         If dataDoor.Count <> 1 Then
-            RaiseLoggedEvent(sender, "Invalid door count for door GUID (" & objDoor & ")", LOG_TYPE.MESSAGE)
+            RaiseLoggedEvent(sender, "Invalid door count for door GUID (" & sDoorGUID & ")", LOG_TYPE.MESSAGE)
             Return Nothing
         End If
 
@@ -87,8 +87,8 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
             Return Nothing
         Else
             ' "" is passed as the fallback when no user has this external_data.
-            objUserLastZone.external_id = Me.g_dbConn.GetFieldFromField(objPerson, "users", "external_id", "", conn, trans, "external_data", "")
-            objUserLastZone.current_zone_timestamp = CDate(dtTS)
+            objUserLastZone.external_id = Me.g_dbConn.GetFieldFromField(sPersonGUID, "users", "external_id", "", conn, trans, "external_data", "")
+            objUserLastZone.current_zone_timestamp = dtTS
             ' SpecifyKind keeps the UTC clock value but marks it Unspecified, so the time is not
             ' shifted by any later conversion.
             objUserLastZone.current_zone_timestamp = DateTime.SpecifyKind(objUserLastZone.current_zone_timestamp.Value, DateTimeKind.Unspecified)
@@ -113,7 +113,7 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
             sAreaID = GetExternalIDPrefix() & NullToString(p("AreaID"), "")
             dtAccessTime = CDate(p("AreaAccessTime"))
 
-            rval.current_zone_timestamp = CDate(dtAccessTime)
+            rval.current_zone_timestamp = dtAccessTime
             rval.external_id = GetExternalIDPrefix() & p("ObjectID")
 
             ' sAreaID always starts with the prefix, so matching the bare prefix means AreaID
@@ -132,7 +132,7 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
 
             ' Same as the journal path: the stored time keeps its clock value with Unspecified
             ' kind.
-            rval.current_zone_timestamp = CDate(DateTime.SpecifyKind(rval.current_zone_timestamp.Value, DateTimeKind.Unspecified))
+            rval.current_zone_timestamp = DateTime.SpecifyKind(rval.current_zone_timestamp.Value, DateTimeKind.Unspecified)
             rval.last_seen_timestamp = rval.current_zone_timestamp
 
             Return rval
@@ -200,7 +200,7 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
                     ' 4, 9 and 12 give "4,9,12".
                     For Each r As DataRow In dtUsers.Rows
                         iTemp = iTemp + 1
-                        ids = ids & NullToString(NullToString(r("id"), ""), "")
+                        ids = ids & NullToString(r("id"), "")
                         If iTemp < dtUsers.Rows.Count Then
                             ids = ids & ","
                         End If
@@ -399,9 +399,9 @@ Partial Public Class CCURE9000DataManager : Inherits SQLImportDataManagerPlugin.
             ' functionality....
             If badge.invalid <> "" Then
                 badge.invalid = badge.invalid
-            ElseIf bHasStartDate And CDate(dtValidStart) > Now Then
+            ElseIf bHasStartDate And dtValidStart > Now Then
                 badge.invalid = "Not Active Yet"
-            ElseIf bHasEndDate And CDate(dtValidEnd) <= Now Then
+            ElseIf bHasEndDate And dtValidEnd <= Now Then
                 badge.invalid = "Expired"
             Else
                 badge.invalid = ""
