@@ -380,15 +380,15 @@ Partial Public Class CCURE9000DataManager
                             Dim dtDefault As DateTime = NullToDate(sel.Rows(0).Item("created_at")).ToLocalTime
                             ' A null external_id gives -1, so the filter becomes cardId > -1.
                             Dim iMaxCardID As Integer = NullToInteger(sel.Rows(0).Item("external_id"), -1)
-                            Dim sOldWhere As String = mdr("import_sql")
+                            Dim sImportSql As String = mdr("import_sql")
                             ' The filter is appended to import_sql, so that SQL must not
                             ' already end in a WHERE clause. For example, max 1200 gives
                             ' "WHERE cardId > 1200 OR lastUpdate > CAST('<date> <time>' as
                             ' DATETIME)". The date text is yyyy-MM-dd HH:mm:ss, whatever the culture.
-                            sOldWhere += " WHERE cardId > " & iMaxCardID & " OR lastUpdate > CAST('" & dtDefault.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "' as DATETIME) "
+                            sImportSql += " WHERE cardId > " & iMaxCardID & " OR lastUpdate > CAST('" & dtDefault.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "' as DATETIME) "
                             ' The change is made in place on the mapping row that sdi receives
                             ' below.
-                            mdr("import_sql") = sOldWhere
+                            mdr("import_sql") = sImportSql
                         End If
                         Exit For
                     End If

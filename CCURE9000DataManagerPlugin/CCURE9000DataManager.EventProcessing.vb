@@ -89,18 +89,18 @@ Partial Public Class CCURE9000DataManager
                 sUIDsWhichMadeDisabled &= "'" & sUserDisabled.Replace("'", "''") & "',"
             Next
             sUIDsWhichMadeDisabled = sUIDsWhichMadeDisabled.TrimEnd(",")
-            Dim sB As String = ""
+            Dim sUpdateErr As String = ""
             If Not String.IsNullOrEmpty(sUIDsWhichMadeDisabled) Then
                 Dim nCount As Integer
                 ' Badge external_data holds the owning user's external_id. Only badges with no
                 ' invalid reason are marked, so any other reason already on a badge is kept.
                 nCount = g_dbConn.ExecuteNonQuery($"UPDATE badges set updated_at=NOW(),invalid='User Disabled' WHERE (invalid IS NULL or invalid = '') AND external_data IN ({sUIDsWhichMadeDisabled})",
-                                                  sB)
-                ' A negative count means the statement failed, and sB then holds the error text.
+                                                  sUpdateErr)
+                ' A negative count means the statement failed, and sUpdateErr then holds the error text.
                 If nCount >= 0 Then
                     RaiseLoggedEvent(sender, $"Users State has Changed to Disabled for following IDs: {sUIDsWhichMadeDisabled} #Changed: {nCount}", LOG_TYPE.TRACE)
                 Else
-                    RaiseLoggedEvent(sender, $"Error Settings Badges Disabled for following User IDs: {sUIDsWhichMadeDisabled}" & vbCrLf & sB, LOG_TYPE.TRACE)
+                    RaiseLoggedEvent(sender, $"Error Settings Badges Disabled for following User IDs: {sUIDsWhichMadeDisabled}" & vbCrLf & sUpdateErr, LOG_TYPE.TRACE)
                 End If
             End If
             Dim sUIDsWhichMadeActive As String = ""
@@ -109,16 +109,16 @@ Partial Public Class CCURE9000DataManager
             Next
             sUIDsWhichMadeActive = sUIDsWhichMadeActive.TrimEnd(",")
             If Not String.IsNullOrEmpty(sUIDsWhichMadeActive) Then
-                sB = ""
+                sUpdateErr = ""
                 Dim nCount As Integer
                 ' Clears only badges whose reason is exactly 'User Disabled'. Badges invalid for
                 ' any other reason stay invalid.
                 nCount = g_dbConn.ExecuteNonQuery($"UPDATE badges set updated_at=NOW(),invalid='' WHERE invalid = 'User Disabled' AND external_data IN ({sUIDsWhichMadeActive})",
-                                                  sB)
+                                                  sUpdateErr)
                 If nCount >= 0 Then
                     RaiseLoggedEvent(sender, $"Users State has Changed to Active for following IDs: {sUIDsWhichMadeActive} #Changed: {nCount}", LOG_TYPE.TRACE)
                 Else
-                    RaiseLoggedEvent(sender, $"Error Settings Badges Active for following User IDs: {sUIDsWhichMadeActive}" & vbCrLf & sB, LOG_TYPE.TRACE)
+                    RaiseLoggedEvent(sender, $"Error Settings Badges Active for following User IDs: {sUIDsWhichMadeActive}" & vbCrLf & sUpdateErr, LOG_TYPE.TRACE)
                 End If
             End If
 

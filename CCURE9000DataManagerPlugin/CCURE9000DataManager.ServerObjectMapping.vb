@@ -251,9 +251,9 @@ Partial Public Class CCURE9000DataManager
         Dim reader1 As String
         Dim reader2 As String
         Dim externalID As String = GetExternalIDPrefix() & ccureClearanceDoor("ClearanceID") & ":" & ccureClearanceDoor("DoorID")
-        Dim doorExternalDataStr As String = GetExternalIDPrefix() & ccureClearanceDoor("DoorID")
-        reader1 = g_dbConn.GetFieldFromField(doorExternalDataStr, "doors", "external_entry_reader_id", -1, conn, trans)
-        reader2 = g_dbConn.GetFieldFromField(doorExternalDataStr, "doors", "external_exit_reader_id", -1, conn, trans)
+        Dim doorExternalID As String = GetExternalIDPrefix() & ccureClearanceDoor("DoorID")
+        reader1 = g_dbConn.GetFieldFromField(doorExternalID, "doors", "external_entry_reader_id", -1, conn, trans)
+        reader2 = g_dbConn.GetFieldFromField(doorExternalID, "doors", "external_exit_reader_id", -1, conn, trans)
         Dim groupID As Integer = g_dbConn.GetIDFromField(GetExternalIDPrefix() & ccureClearanceDoor("ClearanceID"), "groups", "external_id", -1, False, conn, trans)
         'Get office hours timezone (in CLEARANCEDOORS)
         Dim officeHoursTimezoneId = -1
